@@ -224,8 +224,4 @@ Partial Public Class clsSQL
         Return SQL
     End Function
 
-    Private Shared Function SqlText(ByVal value As Object) As String
-        Return Convert.ToString(value).Replace("\", "\\").Replace("'", "''")
-    End Function
-
 End Class

@@ -1,10 +1,5 @@
 Partial Public Class clsSQL
 
-    Private Shared Function EscapeText(ByVal psValue As String) As String
-        If psValue Is Nothing Then Return ""
-        Return psValue.Replace("\", "\\").Replace("'", "''")
-    End Function
-
 #Region "Consultation"
     Public Function frmConsultation_GetItemCombo(ByVal sItemID As String, ByVal bType As Boolean) As String
         SQL = "SELECT "
