@@ -37,15 +37,19 @@ Partial Public Class clsSQL
     Function updateContact(ByVal psPatID As String, ByVal pdrContact As DataRowView, ByVal ps_staff_name As String) As String
         SQL = "UPDATE patient_contact Set "
         'patContact_pat_name
-        SQL += " patContact_pat_name = '" & pdrContact("patContact_pat_name").ToString.Trim.Replace("'", "''") & "', "
+        SQL += " patContact_pat_name_tc = '" & pdrContact("patContact_pat_name_tc").ToString.Trim.Replace("'", "''") & "', "
+        SQL += " patContact_pat_name_sc = '" & pdrContact("patContact_pat_name_sc").ToString.Trim.Replace("'", "''") & "', "
+        SQL += " patContact_pat_name_en = '" & pdrContact("patContact_pat_name_en").ToString.Trim.Replace("'", "''") & "', "
         'patContact_pat_tel
         SQL += " patContact_pat_tel = '" & pdrContact("patContact_pat_tel").ToString.Trim.Replace("'", "''") & "', "
         'rel_name
-        SQL += " rel_name = '" & pdrContact("rel_name") & "', "
+        SQL += " rel_name_tc = '" & pdrContact("rel_name_tc") & "', "
+        SQL += " rel_name_sc = '" & pdrContact("rel_name_sc") & "', "
+        SQL += " rel_name_en = '" & pdrContact("rel_name_en") & "', "
         'location_id
         SQL += " location_id = " & sLocationID & ", "
         'update_by
-        SQL += " update_by = '" & pdrContact("update_by") & "', "
+        SQL += " update_by = '" & ps_staff_name & "', "
         'update_dt
         SQL += " update_dt = NOW() "
 

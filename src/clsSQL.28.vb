@@ -147,7 +147,7 @@ Partial Public Class clsSQL
             Case 0
                 SQL &= " (iif(pd.payDtl_formula = '*', Round(pd.payDtl_val*100) & '.0%' , pd.payDtl_formula & pd.payDtl_val & '.00')) as payDtl_combined, "
             Case 1
-                SQL &= " convert(if(pd.payDtl_formula = '*', Round(pd.payDtl_val*100) & '.0%' , pd.payDtl_formula & pd.payDtl_val & '.00'),char) as payDtl_combined, "
+                SQL &= " convert(if(pd.payDtl_formula = '*', CONCAT(Round(pd.payDtl_val*100), '.0%') , CONCAT(pd.payDtl_formula, pd.payDtl_val, '.00')),char) as payDtl_combined, "
         End Select
         SQL &= " pd.payDtl_subtotal, "
         SQL &= " payDtl_prepaid_amt,"
@@ -185,7 +185,7 @@ Partial Public Class clsSQL
             Case 0
                 SQL &= " (iif(pd.payDtl_formula = '*', Round(pd.payDtl_val*100) & '.0%' , pd.payDtl_formula & pd.payDtl_val & '.00')) as payDtl_combined, "
             Case 1
-                SQL &= " convert(if(pd.payDtl_formula = '*', Round(pd.payDtl_val*100) & '.0%' , pd.payDtl_formula & pd.payDtl_val & '.00'),char) as payDtl_combined, "
+                SQL &= " convert(if(pd.payDtl_formula = '*', CONCAT(Round(pd.payDtl_val*100), '.0%') , CONCAT(pd.payDtl_formula, pd.payDtl_val, '.00')),char) as payDtl_combined, "
         End Select
         SQL &= " pd.payDtl_subtotal, "
         SQL &= " pd.payDtl_staff_tc AS payDtl_staff_tc, "

@@ -128,10 +128,9 @@ Partial Public Class clsSQL
         ' An always-true condition, so every later filter can begin with AND.
         SQL &= " WHERE TRUE = TRUE "
 
-        ' Only type 0 filters on status; with type 1, inactive herbs come back whatever
-        ' bActivateOnly says.
-        If (bActivateOnly And type = 0) Then
-            SQL &= " AND h.herb_status = 1 "
+        ' Keeps active herbs only: Access stores a Yes/No True as -1, MySQL as 1.
+        If bActivateOnly Then
+            SQL &= " AND h.herb_status = " & IIf(type = 0, -1, 1) & " "
         End If
 
         ' Inserted without quotes, so sDispLocationID must be numeric text. An empty value

@@ -5,7 +5,7 @@ Partial Public Class clsSQL
         SQL &= "herb_pres_unit_" & msLang & " AS herb_pres_unit "
         SQL &= " FROM herb "
         ' The 錢 and 克 units are left out of this list.
-        SQL &= " WHERE herb_pres_unit <> '錢' AND herb_pres_unit <> '克' "
+        SQL &= " WHERE herb_pres_unit_tc <> '錢' AND herb_pres_unit_tc <> '克' "
         ' GROUP BY returns each unit once, and the descending order fixes the list order.
         SQL &= " GROUP BY herb_pres_unit "
         SQL &= " ORDER BY herb_pres_unit desc"
@@ -230,7 +230,7 @@ Partial Public Class clsSQL
         SQL &= " pd.presDtl_name_" & msLang & " AS presDtl_name,"
         SQL &= " pd.presDtl_brand_" & msLang & " AS presDtl_brand, "
 
-        SQL &= " IIF(pd.presDtl_combo = true, '複', '單') as presDtl_combo, "
+        SQL &= " " & IIf(type = 0, "IIF", "IF") & "(pd.presDtl_combo = true, '複', '單') as presDtl_combo, "
 
         'tctcm-18
         SQL &= " pd.presDtl_qty, "

@@ -27,11 +27,11 @@ Partial Public Class clsSQL
             SQL += " AND p.pay_void_status = 0"
         End If
 
-        If psPayMethod <> "全部" Then
+        If psPayMethod <> "全部" And psPayMethod <> "All" Then
             SQL += " AND p.pay_method_" & msLang & " = '" & Replace(Replace(psPayMethod, "\", "\\"), "'", "''") & "' "
         End If
 
-        SQL += " GROUP BY pay_method_tc "
+        SQL += " GROUP BY pay_method_" & msLang & " "
 
         Return SQL
 

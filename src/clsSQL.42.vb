@@ -19,7 +19,7 @@ Partial Public Class clsSQL
 
         ' MySQL treats a backslash as an escape inside string literals by default, so backslashes
         ' are doubled. Single quotes are doubled so the value stays inside its quoted literal.
-        psCMPCode = Replace(Replace(psCMPCode, "\", "\\"), "'", "''")
+        psCMPCode = psCMPCode.Replace("\", "\\").Replace("'", "''")
         psLocationID = Replace(Replace(psLocationID, "\", "\\"), "'", "''")
         psYear = Replace(Replace(psYear, "\", "\\"), "'", "''")
         psMonth = Replace(Replace(psMonth, "\", "\\"), "'", "''")
@@ -270,8 +270,6 @@ Partial Public Class clsSQL
         SQL += " WHERE pd.payGrp_id = pg.payGrp_id"
         SQL += " AND pay.pay_id = pd.pay_id"
         SQL += " AND pay.reg_id = reg.reg_id"
-        ' This branch always keeps only non-voided payments, whatever pbShowVoid is.
-        SQL += " AND pay.pay_void_status = 0"
         If psLocationID <> "0" Then
             SQL += " AND pd.location_id = '" & psLocationID & "'"
         End If

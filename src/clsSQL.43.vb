@@ -14,7 +14,7 @@ Partial Public Class clsSQL
         SQL = "SELECT patpack_pack_name_" & msLang & " patpack_pack_name "
         SQL += " FROM patient_package"
         SQL += " WHERE "
-        SQL += " DATE_Format(patpack_expiry_dt, '%y/%m') <= '" & Format(CDate(psDate), "yyyy/MM") _
+        SQL += " DATE_Format(patpack_expiry_dt, '%Y/%m') <= '" & Format(CDate(psDate), "yyyy/MM") _
             & "'"
         SQL += " GROUP BY patpack_pack_name "
 

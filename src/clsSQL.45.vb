@@ -166,11 +166,10 @@ Partial Public Class clsSQL
         SQL += "h.herb_id AS o_herb_id, "
         Select Case msLang
             Case "en"
-
-            Case Else
                 SQL += "herb_name_" & msLang & "_" & psItemEngName & " AS o_herb_chi_name, "
+            Case Else
+                SQL += "herb_name_" & msLang & " AS o_herb_chi_name, "
         End Select
-        SQL += "herb_name_" & msLang & " AS o_herb_chi_name, "
         SQL += "currentStk_herb_stk AS o_currentStk_herb_stk, "
         SQL += "herb_pres_unit_" & msLang & " AS o_herb_pres_unit  "
         SQL += "FROM herb AS h LEFT JOIN current_stock AS c ON h.herb_id = c.herb_id "

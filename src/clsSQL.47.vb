@@ -12,7 +12,7 @@ Partial Public Class clsSQL
             Case "sc"
                 SQL += "location_status = " & IIf(pdr.Item("status").ToString.Trim = "启用", 1, 0) & " "
             Case "en"
-                SQL += "location_status = " & IIf(pdr.Item("status").ToString.Trim = "Activate", 1, 0) & " "
+                SQL += "location_status = " & IIf(pdr.Item("status").ToString.Trim = "Activated", 1, 0) & " "
             Case Else
                 SQL += "location_status = " & IIf(pdr.Item("status").ToString.Trim = "啟用", 1, 0) & " "
         End Select

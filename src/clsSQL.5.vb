@@ -176,7 +176,7 @@ Partial Public Class clsSQL
         SQL &= "p.pat_id as pat_id, "
         SQL &= "if(convert(AES_DECRYPT(p.pat_name_" & IIf(msLang = "en", "tc", msLang) & ", '" & psencrypt_key & "'), char) = '', " & _
                   "convert(AES_DECRYPT(p.pat_name_en, '" & psencrypt_key & "'), char), convert(AES_DECRYPT(p.pat_name_tc, '" & psencrypt_key & "'), char) ) as pat_chi_name, "
-        SQL &= "if(convert(AES_DECRYPT(p.pat_name_" & IIf(msLang = "en", "en", msLang) & ", '" & psencrypt_key & "'), char) = '', " & _
+        SQL &= "if(convert(AES_DECRYPT(p.pat_name_en, '" & psencrypt_key & "'), char) = '', " & _
                   "convert(AES_DECRYPT(p.pat_name_tc, '" & psencrypt_key & "'), char), convert(AES_DECRYPT(p.pat_name_en, '" & psencrypt_key & "'), char) ) as pat_eng_name, "
         SQL &= "r.reg_consult_order, "
         SQL &= "r.reg_cmp_code as reg_cmp_code, "

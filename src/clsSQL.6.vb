@@ -150,7 +150,7 @@ Partial Public Class clsSQL
             End If
 
             If type = 0 Then
-                SQL += " " & IIf(.Item("pres_use").ToString = "true", 1, 0) & ", "
+                SQL += " " & IIf(.Item("pres_use").ToString = "True", 1, 0) & ", "
             Else
                 SQL += " " & IIf(.Item("pres_use") = 1, 1, 0) & ", "
             End If

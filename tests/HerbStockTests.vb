@@ -16,4 +16,12 @@ Public Class HerbStockTests
         Assert.Contains("'H-0001', '3', 1, '5', '錢', '钱', 'mace', 'H-0009', '黃芪', '黄芪', 'Astragali', ", sSQL)
     End Sub
 
+    <Fact>
+    Public Sub HerbRecoverySelectsOneNameColumn()
+        Dim sChinese As String = NewSQL(1, "sc").fetchHerbRecovery("'H-1'", False, "lt")
+        Assert.Contains("h.herb_id AS o_herb_id, herb_name_sc AS o_herb_chi_name, currentStk_herb_stk", sChinese)
+        Dim sEnglish As String = NewSQL(1, "en").fetchHerbRecovery("'H-1'", False, "py")
+        Assert.Contains("h.herb_id AS o_herb_id, herb_name_en_py AS o_herb_chi_name, currentStk_herb_stk", sEnglish)
+    End Sub
+
 End Class
