@@ -195,7 +195,7 @@ Partial Public Class clsSQL
 
 
     Private Function EscapeSqlString(ByVal value As Object) As String
-        Return Convert.ToString(value).Replace("\", "\\").Replace("'", "''")
+        Return SqlText(value)
     End Function
 
 
