@@ -1,7 +1,8 @@
 <Assembly: CollectionBehavior(DisableTestParallelization:=True)>
 
-''' <summary>Writes the settings file where New clsSQL() reads it, as the clinic program does, and creates the class.</summary>
+' Test helpers: the settings file the clinic program writes, and the rows it hands in.
 Module Settings
+    ' Writes the settings where New clsSQL() reads them, as the clinic program does, and creates the class.
     Public Function NewSQL(ByVal piType As Integer, Optional ByVal psLanguage As String = "tc", Optional ByVal psLocation As String = "1") As clsSQL
         Dim sPath As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\.TCMA\Config"
         Dim dt As New DataTable("setting")
@@ -13,5 +14,33 @@ Module Settings
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(sPath)))
         dt.WriteXml(sPath)
         Return New clsSQL()
+    End Function
+
+    ' One row of a new table: column names and values alternate.
+    Public Function Row(ParamArray poNameValue() As Object) As DataRow
+        Dim dt As New DataTable()
+        Dim oValues As New List(Of Object)
+        For i As Integer = 0 To poNameValue.Length - 1 Step 2
+            dt.Columns.Add(CStr(poNameValue(i)), ColumnType(poNameValue(i + 1)))
+            oValues.Add(poNameValue(i + 1))
+        Next
+        Return dt.Rows.Add(oValues.ToArray())
+    End Function
+
+    ' A view of rows under the comma-separated column names.
+    Public Function View(ByVal psColumns As String, ParamArray poRows()() As Object) As DataView
+        Dim dt As New DataTable()
+        Dim sColumns() As String = psColumns.Split(","c)
+        For i As Integer = 0 To sColumns.Length - 1
+            dt.Columns.Add(sColumns(i).Trim(), ColumnType(poRows(0)(i)))
+        Next
+        For Each oRow As Object() In poRows
+            dt.Rows.Add(oRow)
+        Next
+        Return New DataView(dt)
+    End Function
+
+    Private Function ColumnType(ByVal poValue As Object) As Type
+        Return If(TypeOf poValue Is DBNull, GetType(String), poValue.GetType())
     End Function
 End Module
