@@ -40,6 +40,12 @@ Module Settings
         Return New DataView(dt)
     End Function
 
+    ' One row whose every column holds its own name, so a test sees where each value lands.
+    Public Function NamedRow(ByVal psColumns As String) As DataRow
+        Dim oNames() As Object = psColumns.Split(","c).Select(Function(s) CObj(s.Trim())).ToArray()
+        Return View(psColumns, oNames).Table.Rows(0)
+    End Function
+
     Private Function ColumnType(ByVal poValue As Object) As Type
         Return If(TypeOf poValue Is DBNull, GetType(String), poValue.GetType())
     End Function
