@@ -3,7 +3,7 @@
 ' Test helpers: the settings file the clinic program writes, and the rows it hands in.
 Module Settings
     ' Writes the settings where New clsSQL() reads them, as the clinic program does, and creates the class.
-    Public Function NewSQL(ByVal piType As Integer, Optional ByVal psLanguage As String = "tc", Optional ByVal psLocation As String = "1") As clsSQL
+    Public Function NewSQL(ByVal piType As Integer, Optional ByVal psLanguage As String = "tc", Optional ByVal psLocation As String = "1", Optional ByVal psDispLocation As String = "") As clsSQL
         Dim sPath As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\.TCMA\Config"
         Dim dt As New DataTable("setting")
         dt.Columns.Add("name")
@@ -11,6 +11,7 @@ Module Settings
         dt.Rows.Add("Type", piType)
         dt.Rows.Add("Location", psLocation)
         dt.Rows.Add("Language", psLanguage)
+        If psDispLocation <> "" Then dt.Rows.Add("DispLocation", psDispLocation)
         IO.Directory.CreateDirectory(IO.Path.GetDirectoryName(IO.Path.GetFullPath(sPath)))
         dt.WriteXml(sPath)
         Return New clsSQL()

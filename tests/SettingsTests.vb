@@ -27,6 +27,13 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub DispLocationSteersStockAndLocationTheRest()
+        Dim cSQL As clsSQL = NewSQL(1, "tc", "3", "8")
+        Assert.EndsWith("WHERE herb_id = 'H-1' AND location_id = 8", cSQL.updateStock("H-1", "5"))
+        Assert.Contains("'0', '3', 'amy', NOW()", cSQL.insertPO("PO-1", "3-0001", "amy", "陳", "陈", "Chan", "", "", "1"))
+    End Sub
+
+    <Fact>
     Public Sub TypePicksPreviewOption()
         Dim sAccess As String = NewSQL(0).dispense_readDispDetail("D-01", "2", "lt")
         Assert.Contains("iif(dispenseDtl_combo = TRUE, '複', '單') as dispense_combo", sAccess)
