@@ -55,7 +55,7 @@ Public Class ConsultationTests
         Assert.Contains("'A',  -1,  '9', ", sDetail)
         Assert.Contains("'',1,  -1,  '0',", sDetail)
 
-        Dim sRedispense As String = NewSQL(1).frmConsultation_InsertDiagnosis("C-02", "P-01", "R-02", "2-0001", "李醫師", "M001", View("consult_diagnosis", {"x"}).Table.Clone().DefaultView,
+        Dim sRedispense As String = NewSQL(1).frmConsultation_InsertDiagnosis("C-02", "P-01", "R-02", "2-0001", "李醫師", "M001", New DataView(New DataTable()),
                                                                               #2026-12-01 09:30#, "amy", #2026-12-01 09:40#, "k3y", "照前方", "2-0005")
         Assert.StartsWith("INSERT INTO consultation  (consult_id, reg_id, pat_id, staff_id, consult_dt,  consult_cmp_name, consult_cmp_code,  consult_dispense_staff,", sRedispense)
         Assert.Contains("('C-02', 'R-02', 'P-01','2-0005', '2026/12/01 09:30:00' ,  '李醫師', 'M001','照前方', ", sRedispense)
