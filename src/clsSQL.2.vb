@@ -75,7 +75,7 @@ Partial Public Class clsSQL
     End Function
 
     Public Function fetchRoom() As String
-        Dim strSQL As String = String.Format("Select * From Room where location_id='{0}'", sLocationID)
+        Dim strSQL As String = String.Format("Select * From room where location_id='{0}'", sLocationID)
         Return strSQL
     End Function
 

@@ -113,7 +113,7 @@ Partial Public Class clsSQL
                 SQL = "SELECT "
                 SQL += "convert(AES_DECRYPT(staff_quest,'" & psEncryptKey & "'),char) AS staff_quest, "
                 SQL += "convert(AES_DECRYPT(staff_answer,'" & psEncryptKey & "'),char) AS staff_answer, "
-                SQL += "convert(AES_DECRYPT(staff_login_pw,'" & psEncryptKey & "'),char) AS staff_login_pw FROM Staff "
+                SQL += "convert(AES_DECRYPT(staff_login_pw,'" & psEncryptKey & "'),char) AS staff_login_pw FROM staff "
                 SQL += "WHERE convert(AES_DECRYPT(staff_login_name,'" & psEncryptKey & "'),char) = '" & quoteText(psName) & "'"
 
         End Select

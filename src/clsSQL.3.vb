@@ -231,7 +231,7 @@ Partial Public Class clsSQL
         SQL &= "func_name_" & msLang & " AS func_name, "
         SQL &= "func_order "
         SQL &= "FROM "
-        SQL &= "FUNCTION "
+        SQL &= "function "
         SQL &= "ORDER BY "
         SQL &= "func_order"
         Return SQL

@@ -162,7 +162,7 @@ Partial Public Class clsSQL
         SQL &= " pd.presDtl_dispense, "
         SQL &= " pd.allergy_id, "
         SQL &= " '' as minstk, "
-        SQL &= " pd.presDtl_name_en AS presDtl_eng_name,"
+        SQL &= " pd.presDtl_name_en_lt AS presDtl_eng_name,"
         SQL &= " h.herb_safe_val as safestk "
 
         SQL &= " FROM prescription_detail pd, herb h, current_stock cs"

@@ -510,7 +510,14 @@ Partial Public Class clsSQL
             SQL &= " (SELECT"
 
             'Description total
-            SQL &= " '總計' AS item_name,"
+            Select Case msLang
+                Case "tc"
+                    SQL &= " '總計' AS item_name,"
+                Case "sc"
+                    SQL &= " '总计' AS item_name,"
+                Case "en"
+                    SQL &= " 'Total' AS item_name,"
+            End Select
 
             'Total(Morning)
             SQL &= " COALESCE (sum(IF (date_format(r.reg_start_time, '%H:%i') < date_format(s.schedule_am_end_time,'%H:%i')"

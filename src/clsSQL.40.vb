@@ -120,9 +120,9 @@ Partial Public Class clsSQL
         SQL = SQL & "sd.stkInDtl_herb_unit_" & msLang & " as unit_name, "
         SQL = SQL & "SUM(sd.stkInDtl_confirm_qty) as stockin_chk_amt, "
         SQL = SQL & "sd.stkInDtl_confirm_unit_" & msLang & " as unit_name_chk, "
-        ' Cost is applied after summing. For example, confirmed lines of 3 and 2 at a cost of 10
-        ' give 50.
-        SQL = SQL & "SUM(sd.stkInDtl_confirm_qty) * sd.stkInDtl_cost as herb_cost "
+        ' Each line's cost is applied before summing. For example, confirmed lines of 10 at a cost
+        ' of 100 and 10 at 110 give 2100.
+        SQL = SQL & "SUM(sd.stkInDtl_confirm_qty * sd.stkInDtl_cost) as herb_cost "
         SQL = SQL & "FROM "
         SQL = SQL & "((stock_in as s LEFT JOIN stock_in_detail as sd on s.stkIn_id = sd.stkIn_id) "
         SQL = SQL & "LEFT JOIN herb as h on sd.herb_id = h.herb_id) "

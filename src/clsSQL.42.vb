@@ -412,7 +412,7 @@ Partial Public Class clsSQL
         SQL += " pd.payGrp_id,"
         SQL += " pg.payGrp_item_name_" & msLang & " AS payGrp_item_name,"
         SQL += " sum(pd.payDtl_prepaid_amt + pd.payDtl_amt) as payDtl_amt,"
-        SQL += " if(pay.pay_void_status = 1, 0,  sum(pd.payDtl_prepaid_amt + pd.payDtl_subTotal)) as payDtl_subTotal,"
+        SQL += " sum(if(pay.pay_void_status = 1, 0, pd.payDtl_prepaid_amt + pd.payDtl_subTotal)) as payDtl_subTotal,"
         SQL += " pd.location_id"
 
         SQL += " FROM payment_detail pd, payment_group pg, payment pay, registration reg"

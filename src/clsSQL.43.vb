@@ -167,7 +167,7 @@ Partial Public Class clsSQL
         SQL += " GROUP BY h.herb_id) b ON b.herb_id = h.herb_id)"
         SQL += " LEFT JOIN"
         SQL += " (SELECT h.herb_id, SUM(sAdjd.stkAdjDtl_confirm_qty) as stkAdjDtl_confirm_qty FROM herb h,"
-        SQL += " stock_adjust_detail sAdjd, stock_Adjust sAdj WHERE h.herb_id = sAdjd.herb_id AND sAdj.stkAdj_id ="
+        SQL += " stock_adjust_detail sAdjd, stock_adjust sAdj WHERE h.herb_id = sAdjd.herb_id AND sAdj.stkAdj_id ="
         SQL += " sAdjd.stkAdj_id"
         SQL += " AND sAdj.stkAdj_confirm_dt BETWEEN '" & Format(CDate(psLastStkTakeDT), "yyyy-MM-dd HH:mm:ss") & "' AND '" & Format(CDate(psThisStkTakeDT), "yyyy-MM-dd HH:mm:ss") & "'"
         SQL += " AND sAdj.location_id = " & ToSqlNumber(psLocationId)

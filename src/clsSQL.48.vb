@@ -20,7 +20,7 @@ Partial Public Class clsSQL
         SQL += " d.disp_at_site, d.dispense_void_dt, d.dispense_location_id, d.location_id, "
         SQL += " d.create_by, d.create_dt, d.update_by, d.update_dt "
         SQL += " FROM dispense d LEFT JOIN patient p ON d.pat_id = p.pat_id "
-        SQL += " LEFT JOIN Prescription pres on d.pres_id = pres.pres_id"
+        SQL += " LEFT JOIN prescription pres on d.pres_id = pres.pres_id"
         SQL += " WHERE d.dispense_id = '" & psDispId & "' AND d.dispense_no = '" & psDispNo & "'"
 
         Return SQL

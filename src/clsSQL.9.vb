@@ -205,7 +205,7 @@ Partial Public Class clsSQL
     End Function
 
     Public Function updateAppointment(ByVal psConsultID As String, ByVal psRegID As String, ByVal psRegStartTime As String) As String
-        SQL = "UPDATE Consultation SET "
+        SQL = "UPDATE consultation SET "
         SQL += "consult_app_reg_id = '" & EscapeText(psRegID) & "', "
         SQL += "consult_app_start_time = " & IIf(psRegStartTime = "", "NULL", "'" & EscapeText(psRegStartTime) & "'") & " "
         SQL += "WHERE consult_id = '" & EscapeText(psConsultID) & "'"

@@ -73,4 +73,11 @@ Public Class DispensingTests
         Assert.Contains(" WHERE herb_pres_unit_tc <> '錢' AND herb_pres_unit_tc <> '克' ", NewSQL(1, "en").redispense_GetItemUnit())
     End Sub
 
+    <Fact>
+    Public Sub RedispenseGetPresDtlReadsTheStoredEnglishName()
+        Dim sSQL As String = NewSQL(1, "tc", "1", "4").redispense_GetPresDtl("C-01")
+        Assert.Contains(" pd.presDtl_name_en_lt AS presDtl_eng_name,", sSQL)
+        Assert.EndsWith(" WHERE pd.pres_id like 'C-01%'  AND pd.herb_id=h.herb_id and pd.herb_id=cs.herb_id  AND cs.location_id = 4", sSQL)
+    End Sub
+
 End Class

@@ -18,6 +18,8 @@ Public Class IncomeReportTests
         Assert.StartsWith("SELECT 'No. of Patient' as item_name, COALESCE(sum(if(date_format(r.reg_start_time, '%H:%i') < date_format(s.schedule_am_end_time, '%H:%i') and s.schedule_am_duty = 1, 1, 0)), 0) as amt_am,", sOverview)
         Assert.Contains(" SELECT 'Consult. Fee' as item_name,", sOverview)
         Assert.Contains(" date_format(r.reg_start_time, '%Y/%m/%d') = '2026/12/01' UNION", sOverview)
+        Assert.Contains(" (SELECT 'Total' AS item_name,", sOverview)
+        Assert.DoesNotContain("總計", sOverview)
 
         Dim sMonthly As String = cSQL.report_fetchMonthlyIncomeOverviewlDataCrossTab("2-0001", "3", False, "2026", "3")
         Assert.StartsWith("SELECT DATE_Format(reg.reg_start_time, '%Y/%m/%d') as reg_start_time, if(pd.payDtl_type = '診金', 'Consult. Fee', ", sMonthly)
@@ -92,6 +94,7 @@ Public Class IncomeReportTests
         Dim sSQL As String = NewSQL(1).report_fetchMonthlyIncomeOverviewlDataCrossTab("", "0", True, "2026", "3")
         Assert.DoesNotContain("reg.staff_id", sSQL)
         Assert.DoesNotContain("pay_void_status = 0", sSQL)
+        Assert.Contains(" sum(if(pay.pay_void_status = 1, 0, pd.payDtl_prepaid_amt + pd.payDtl_subTotal)) as payDtl_subTotal, pd.location_id FROM", sSQL)
         Assert.Contains("'2026/03'", sSQL)
     End Sub
 

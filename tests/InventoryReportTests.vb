@@ -10,6 +10,7 @@ Public Class InventoryReportTests
         Dim sSI As String = cSQL.report_fetchSIDetail("SI-1", "py")
         Assert.Contains("sd.stkInDtl_herb_name_en_py AS item_name, sd.stkInDtl_herb_brand_en as item_brand, IF(h.herb_combo = true, '複', '單') AS item_type, ", sSI)
         Assert.Contains("s.stkIn_id = 'SI-1' AND sd.stkInDtl_confirm_qty > 0 group by sd.herb_id UNION ALL ", sSI)
+        Assert.Contains(" SUM(sd.stkInDtl_confirm_qty * sd.stkInDtl_cost) as herb_cost FROM ", sSI)
         Assert.EndsWith("s.stkIn_id = 'SI-1' AND sd.stkInDtl_confirm_qty = 0 ) AS temp_stockin ORDER BY ID, item_no", sSI)
 
         Dim sST As String = cSQL.report_fetchSTListDetail("lt", "甲", "item_brand", False, 1, False)

@@ -10,6 +10,12 @@ Public Class SalaryTests
         Assert.Contains(" payItem_name_en AS payItem_name,", sBasic)
         Assert.EndsWith(" WHERE paygrp_id = 0) AS a ON s.staff_id = a.staff_id WHERE s.staff_id <> '1-001' AND s.staff_status = 1 AND s.staff_salary AND s.staff_id = a.staff_id", sBasic)
 
+        Dim sAmount As String = cSQL.fetchAmount("2026", "4")
+        Assert.StartsWith("SELECT s.staff_name_en AS staff_name, r.staff_id, COUNT(*) AS number_of_record, pg.payGrp_id, pg.payGrp_item_name_en AS payGrp_item_name,", sAmount)
+        Assert.EndsWith(" WHERE DATE_FORMAT(r.reg_start_time, '%Y') = 2026 AND DATE_FORMAT(r.reg_start_time, '%m') = 4 AND p.pay_void_status = 0" &
+                        " AND pd.payDtl_class <> 'DISCOUNT' AND pd.payDtl_class <> 'PACKAGEDETAIL' AND pd.payDtl_class <> 'Voucher'" &
+                        " GROUP BY staff_id, pg.payGrp_item_name_en, pd.payDtl_type, pd.payDtl_name_en", sAmount)
+
         Dim sDiscount As String = cSQL.fetchDisctAmt("2026", "3")
         Assert.Contains(" pg.payGrp_id, 'Discount' as payGrp_item_name,", sDiscount)
         Assert.Contains(" AND DATE_FORMAT(r.reg_start_time, '%Y') = 2026 AND DATE_FORMAT(r.reg_start_time, '%m') = 3 AND p.pay_void_status = 0", sDiscount)

@@ -13,6 +13,17 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
+    Public Sub MySQLTablesAreNamedInLowerCase()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Assert.Contains(" FROM staff WHERE ", cSQL.fetchStaffQuestion("amy", "k3y"))
+        Assert.Equal("Select * From room where location_id='1'", cSQL.fetchRoom())
+        Assert.Contains(" LEFT JOIN prescription pres on ", cSQL.fetchDispInfo("C-01-D1", "1"))
+        Assert.Contains(" stock_adjust sAdj WHERE ", cSQL.fetchStkVarience("ST-2", "ST-1", "2026/12/31", "2026/11/30", "lt", "1"))
+        Assert.StartsWith("UPDATE consultation SET ", cSQL.updateAppointment("C-01", "R-02", ""))
+        Assert.Contains("FROM function ORDER BY", cSQL.frmConcultation_GetFunctionInfo())
+    End Sub
+
+    <Fact>
     Public Sub LanguagePicksColumnSuffix()
         Dim sSQL As String = NewSQL(1, "sc").GetUserDetail("1-0007", "1-002")
         Assert.Contains("sl.staff_name_sc AS staff_name", sSQL)
