@@ -228,7 +228,7 @@ Partial Public Class clsSQL
                 Else
                     SQL += " WHERE r.regStatus_id IN (7, 8)"
                 End If
-                SQL += " AND Format(r.reg_start_time, 'yyyy/MM/dd') = Format(Now(), 'yyyy/MM/dd') "
+                SQL += " AND Format(r.reg_start_time, 'yyyy/MM/dd') = '" & pdtSelectedDate.ToString("yyyy/MM/dd") & "' "
                 SQL += " AND r.reg_location_id = " & sLocationID
                 SQL += " ORDER BY rs.regStatus_order, r.reg_id, d.pres_id ASC"
             Case 1

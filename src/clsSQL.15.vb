@@ -93,9 +93,9 @@ Partial Public Class clsSQL
     'READ: barcode with the related herb
     Public Function dispense_readHerb(ByVal psCode As String, ByVal pbIsBarCode As Boolean) As String
         If pbIsBarCode Then
-            SQL = "SELECT * FROM herb WHERE herb_barcode = '" & psCode & "' or herb_id = '" & psCode & "'"
+            SQL = "SELECT * FROM herb WHERE herb_barcode = '" & SqlText(psCode) & "' or herb_id = '" & SqlText(psCode) & "'"
         Else
-            SQL = "SELECT * FROM herb WHERE herb_id = '" & psCode & "'"
+            SQL = "SELECT * FROM herb WHERE herb_id = '" & SqlText(psCode) & "'"
         End If
         Return SQL
     End Function
@@ -104,10 +104,10 @@ Partial Public Class clsSQL
     Public Function dispense_updateHerbDB(ByVal pdrvDispDetail As Data.DataRowView, ByVal psStaff As String) As String
         SQL = "UPDATE dispense_detail SET "
         SQL += " dispenseDtl_dispense_qty = " & pdrvDispDetail("dispenseDtl_dispense_qty") & ", "
-        SQL += " dispenseDtl_barcode = " & If(IsDBNull(pdrvDispDetail("dispenseDtl_batch_no")), "null", "'" & pdrvDispDetail("dispenseDtl_barcode") & "'") & ", "
-        SQL += " dispenseDtl_batch_no = " & If(IsDBNull(pdrvDispDetail("dispenseDtl_batch_no")), "null", "'" & pdrvDispDetail("dispenseDtl_batch_no") & "'") & ", "
+        SQL += " dispenseDtl_barcode = " & If(IsDBNull(pdrvDispDetail("dispenseDtl_barcode")), "null", "'" & SqlText(pdrvDispDetail("dispenseDtl_barcode")) & "'") & ", "
+        SQL += " dispenseDtl_batch_no = " & If(IsDBNull(pdrvDispDetail("dispenseDtl_batch_no")), "null", "'" & SqlText(pdrvDispDetail("dispenseDtl_batch_no")) & "'") & ", "
         If Not String.IsNullOrEmpty(pdrvDispDetail("dispenseDtl_expiry_dt").ToString().Trim()) Then
-            SQL += " dispenseDtl_expiry_dt = " & If(IsDBNull(pdrvDispDetail("dispenseDtl_batch_no")), "null", "'" & Format(pdrvDispDetail("dispenseDtl_expiry_dt"), "yyyy/MM/dd") & "'") & " , "
+            SQL += " dispenseDtl_expiry_dt = " & If(IsDBNull(pdrvDispDetail("dispenseDtl_expiry_dt")), "null", "'" & Format(pdrvDispDetail("dispenseDtl_expiry_dt"), "yyyy/MM/dd") & "'") & " , "
         End If
         Select Case pdrvDispDetail("dispenseDtl_status")
             Case "未調配", "未调配", "Pending"
@@ -206,16 +206,16 @@ Partial Public Class clsSQL
     'Update: void the medicine by dispense_id and dispense_no
     Public Function dispense_voidDispList(ByVal psRegID As String, ByVal psStaff_tc As String, ByVal psStaff_sc As String, ByVal psStaff_en As String, ByVal pistatus As Integer, ByVal psReason As String) As String
         SQL = "update dispense SET "
-        SQL += "dispense_void_staff_tc = '" & psStaff_tc & "', "
-        SQL += "dispense_void_staff_sc = '" & psStaff_sc & "', "
-        SQL += "dispense_void_staff_en = '" & psStaff_en & "', "
-        SQL += "dispense_void_reason = '" & psReason & "', "
+        SQL += "dispense_void_staff_tc = '" & SqlText(psStaff_tc) & "', "
+        SQL += "dispense_void_staff_sc = '" & SqlText(psStaff_sc) & "', "
+        SQL += "dispense_void_staff_en = '" & SqlText(psStaff_en) & "', "
+        SQL += "dispense_void_reason = '" & SqlText(psReason) & "', "
         SQL += "dispense_void_dt = NOW(), "
         SQL += "regStatus_id = " & pistatus & ", "
         SQL += "dispense_void_status = 1,"
-        SQL += "update_by = '" & psStaff_tc & "', "
+        SQL += "update_by = '" & SqlText(psStaff_tc) & "', "
         SQL += "update_dt = NOW() "
-        SQL += " WHERE reg_id = '" & psRegID & "'"
+        SQL += " WHERE reg_id = '" & SqlText(psRegID) & "'"
         Return SQL
     End Function
 

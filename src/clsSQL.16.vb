@@ -110,13 +110,13 @@ Partial Public Class clsSQL
         SQL &= " dispHist_dispense_dt, location_id, update_by, update_dt, create_by, create_dt)"
         SQL &= " VALUES "
         SQL &= " ( "
-        SQL &= "'" & psPatID & "', "
-        SQL &= "'" & psRegID & "', "
-        SQL &= "'" & psDispID & "', "
+        SQL &= "'" & SqlText(psPatID) & "', "
+        SQL &= "'" & SqlText(psRegID) & "', "
+        SQL &= "'" & SqlText(psDispID) & "', "
         SQL &= psDispNo & ", "
         If pArryBarCodeInfo.Count = 1 Then
-            SQL &= "'" & pBarCode & "', "
-            SQL &= "'" & psHerbID & "', "
+            SQL &= "'" & SqlText(pBarCode) & "', "
+            SQL &= "'" & SqlText(psHerbID) & "', "
             SQL &= "'" & "" & "', "
             SQL &= "'" & "" & "', "
             SQL &= "0, "
@@ -125,26 +125,26 @@ Partial Public Class clsSQL
             SQL &= "'" & "" & "', "
             SQL &= "'" & "" & "', "
         Else
-            SQL &= "'" & pBarCode & "', "
-            SQL &= "'" & psHerbID & "', "
-            SQL &= "'" & pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'batch_no'")(0).Item("dynBar_val")) & "', "
+            SQL &= "'" & SqlText(pBarCode) & "', "
+            SQL &= "'" & SqlText(psHerbID) & "', "
+            SQL &= "'" & SqlText(pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'batch_no'")(0).Item("dynBar_val"))) & "', "
 
             dtmExpiryDt = Date.ParseExact(pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'expiry_date'")(0).Item("dynBar_val")), pdtBarcode.Select("dynBar_name = 'expiry_date_format'")(0).Item("dynBar_val"), provider)
 
             SQL &= "'" & dtmExpiryDt.ToString("yyyyMMdd") & "', "
 
-            SQL &= "'" & If(pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'weight'")(0).Item("dynBar_val")).ToString = "", "0", pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'weight'")(0).Item("dynBar_val")).ToString) & "', "
-            SQL &= "'" & If(pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'ratio'")(0).Item("dynBar_val")).ToString = "", "0", pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'ratio'")(0).Item("dynBar_val")).ToString) & "', "
+            SQL &= "'" & SqlText(If(pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'weight'")(0).Item("dynBar_val")).ToString = "", "0", pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'weight'")(0).Item("dynBar_val")).ToString)) & "', "
+            SQL &= "'" & SqlText(If(pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'ratio'")(0).Item("dynBar_val")).ToString = "", "0", pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'ratio'")(0).Item("dynBar_val")).ToString)) & "', "
 
-            SQL &= "'" & pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'bottle_id'")(0).Item("dynBar_val")).ToString & "', "
-            SQL &= "'" & pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'country'")(0).Item("dynBar_val")).ToString & "', "
-            SQL &= "'" & pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'version'")(0).Item("dynBar_val")).ToString & "', "
+            SQL &= "'" & SqlText(pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'bottle_id'")(0).Item("dynBar_val")).ToString) & "', "
+            SQL &= "'" & SqlText(pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'country'")(0).Item("dynBar_val")).ToString) & "', "
+            SQL &= "'" & SqlText(pArryBarCodeInfo(pdtBarcode.Select("dynBar_name = 'version'")(0).Item("dynBar_val")).ToString) & "', "
         End If
         SQL &= "NOW(), "
         SQL &= "'" & sLocationID & "', "
-        SQL &= "'" & psStaff & "', "
+        SQL &= "'" & SqlText(psStaff) & "', "
         SQL &= "NOW(), "
-        SQL &= "'" & psStaff & "', "
+        SQL &= "'" & SqlText(psStaff) & "', "
         SQL &= "NOW()"
         SQL &= " ) "
 

@@ -108,9 +108,9 @@ Partial Public Class clsSQL
         SQL += "herb_brand_en AS stkTakeDtl_herb_brand_en, "
         SQL += "h.herb_status, "
         Select Case msLang
-            Case "sc" : SQL += "IF(h.herb_status = 0, '停用', '启用') AS herb_status_name, "
-            Case "en" : SQL += "IF(h.herb_status = 0, 'Deactivated', 'Activated') AS herb_status_name, "
-            Case Else : SQL += "IF(h.herb_status = 0, '停用', '啟用') AS herb_status_name, "
+            Case "sc" : SQL += IIf(type = 0, "IIF", "IF") & "(h.herb_status = 0, '停用', '启用') AS herb_status_name, "
+            Case "en" : SQL += IIf(type = 0, "IIF", "IF") & "(h.herb_status = 0, 'Deactivated', 'Activated') AS herb_status_name, "
+            Case Else : SQL += IIf(type = 0, "IIF", "IF") & "(h.herb_status = 0, '停用', '啟用') AS herb_status_name, "
         End Select
         SQL += "h.func_id, "
         SQL += "f.func_name_tc AS func_name_tc, "
@@ -138,9 +138,9 @@ Partial Public Class clsSQL
         SQL += "stkTakeDtl_herb_unit_tc AS stkTakeDtl_herb_cal_unit_tc, "
         SQL += "stkTakeDtl_herb_unit_sc AS stkTakeDtl_herb_cal_unit_sc, "
         SQL += "stkTakeDtl_herb_unit_en AS stkTakeDtl_herb_cal_unit_en, "
-        ' The confirmed quantity always follows live stock plus the saved difference, whatever
-        ' pbConfirm is.
-        SQL += "currentStk_herb_stk + stkTakeDtl_diff_qty AS stkTakeDtl_confirm_qty, "
+        ' A confirmed count keeps its saved confirmed quantity; an unconfirmed one follows live
+        ' stock plus the saved difference.
+        SQL += IIf(pbConfirm, "stkTakeDtl_confirm_qty", "currentStk_herb_stk + stkTakeDtl_diff_qty") & " AS stkTakeDtl_confirm_qty, "
         SQL += "stkTakeDtl_confirm_unit_tc AS stkTakeDtl_confirm_unit_tc, "
         SQL += "stkTakeDtl_confirm_unit_sc AS stkTakeDtl_confirm_unit_sc, "
         SQL += "stkTakeDtl_confirm_unit_en AS stkTakeDtl_confirm_unit_en, "
@@ -150,7 +150,7 @@ Partial Public Class clsSQL
         SQL += "stkTakeDtl_diff_unit_en AS stkTakeDtl_diff_unit_en, "
         ' bEqual is 0 once live stock has moved away from the stock saved when the count was
         ' taken.
-        SQL += "if(stkTakeDtl_current_stk = currentStk_herb_stk, 1 , 0) AS bEqual "
+        SQL += IIf(type = 0, "IIF", "IF") & "(stkTakeDtl_current_stk = currentStk_herb_stk, 1 , 0) AS bEqual "
         SQL += "FROM (((stock_take_detail AS stkTakeDtl LEFT JOIN herb AS h ON stkTakeDtl.herb_id = h.herb_id ) "
         SQL += "LEFT JOIN current_stock AS curStk ON h.herb_id = curStk.herb_id) "
         SQL += "LEFT JOIN function AS f ON h.func_id = f.func_id) "

@@ -8,34 +8,34 @@ Partial Public Class clsSQL
         SQL += "staff_login_name, staff_login_pw, staff_quest, staff_answer, "
         SQL += "staff_cmp_qualification, staff_cmp_code, staff_salary, staff_status, "
         SQL += "location_id, create_by, create_dt, update_by, update_dt) VALUES ("
-        SQL += "'" & psStaffID & "', "
-        SQL += "'" & pdr("staffGrp_id").ToString.Trim & "', "
-        SQL += "'" & pdr("staff_name_tc").ToString.Trim & "', "
-        SQL += "'" & pdr("staff_name_sc").ToString.Trim & "', "
-        SQL += "'" & pdr("staff_name_en").ToString.Trim & "', "
-        SQL += "'" & pdr("branch_id").ToString.Trim & "', "
-        SQL += "'" & pdr("room_id").ToString.Trim & "', "
-        SQL += "'" & pdr("id_number").ToString.Trim & "', "
-        SQL += "'" & pdr("id_type").ToString.Trim & "', "
-        SQL += "'" & pdr("duty_code").ToString.Trim & "', "
-        SQL += "'" & pdr("duty_name").ToString.Trim & "', "
-        SQL += "'" & pdr("duty_grade_code").ToString.Trim & "', "
-        SQL += "'" & pdr("duty_grade_name").ToString.Trim & "', "
-        SQL += "'" & pdr("birthday").ToString.Trim & "', "
-        SQL += "'" & pdr("staff_class").ToString.Trim & "', "
-        SQL += "'" & pdr("staff_education_level").ToString.Trim & "', "
-        SQL += "AES_ENCRYPT('" & pdr("staff_login_name").ToString.Trim & "','" & psEncryptKey & "'), "
-        SQL += "AES_ENCRYPT('" & pdr("staff_login_pw").ToString.Trim & "','" & psEncryptKey & "'), "
-        SQL += "AES_ENCRYPT('" & pdr("staff_quest").ToString.Trim & "','" & psEncryptKey & "'), "
-        SQL += "AES_ENCRYPT('" & pdr("staff_answer").ToString.Trim & "','" & psEncryptKey & "'), "
-        SQL += "'" & pdr("staff_cmp_qualification").ToString.Trim & "', "
-        SQL += "'" & pdr("staff_cmp_code").ToString.Trim & "', "
-        SQL += "'" & pdr("staff_salary").ToString.Trim & "', "
-        SQL += "'" & pdr("staff_status").ToString.Trim & "', "
+        SQL += "'" & SqlText(psStaffID) & "', "
+        SQL += "'" & SqlText(pdr("staffGrp_id").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("staff_name_tc").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("staff_name_sc").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("staff_name_en").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("branch_id").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("room_id").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("id_number").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("id_type").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("duty_code").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("duty_name").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("duty_grade_code").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("duty_grade_name").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("birthday").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("staff_class").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("staff_education_level").ToString.Trim) & "', "
+        SQL += "AES_ENCRYPT('" & SqlText(pdr("staff_login_name").ToString.Trim) & "','" & psEncryptKey & "'), "
+        SQL += "AES_ENCRYPT('" & SqlText(pdr("staff_login_pw").ToString.Trim) & "','" & psEncryptKey & "'), "
+        SQL += "AES_ENCRYPT('" & SqlText(pdr("staff_quest").ToString.Trim) & "','" & psEncryptKey & "'), "
+        SQL += "AES_ENCRYPT('" & SqlText(pdr("staff_answer").ToString.Trim) & "','" & psEncryptKey & "'), "
+        SQL += "'" & SqlText(pdr("staff_cmp_qualification").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("staff_cmp_code").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("staff_salary").ToString.Trim) & "', "
+        SQL += "'" & SqlText(pdr("staff_status").ToString.Trim) & "', "
         SQL += "'" & sLocationID & "', "
-        SQL += "'" & psStaff & "', "
+        SQL += "'" & SqlText(psStaff) & "', "
         SQL += "NOW(), "
-        SQL += "'" & psStaff & "', "
+        SQL += "'" & SqlText(psStaff) & "', "
         SQL += "NOW() "
         SQL += ")"
 
@@ -44,32 +44,32 @@ Partial Public Class clsSQL
 
     Public Function UpdateStaff(ByVal pdr As DataRow, ByVal psStaff As String, ByVal psEncryptKey As String)
         SQL = "UPDATE staff SET "
-        SQL += "id_type = '" & pdr("id_type").ToString.Trim & "', "
-        SQL += "id_number = '" & pdr("id_number").ToString.Trim & "', "
-        SQL += "duty_code = '" & pdr("duty_code").ToString.Trim & "', "
-        SQL += "duty_name = '" & pdr("duty_name").ToString.Trim & "', "
-        SQL += "duty_grade_code = '" & pdr("duty_grade_code").ToString.Trim & "', "
-        SQL += "duty_grade_name = '" & pdr("duty_grade_name").ToString.Trim & "', "
-        SQL += "staff_class = '" & pdr("staff_class").ToString.Trim & "', "
-        SQL += "staff_education_level = '" & pdr("staff_education_level").ToString.Trim & "', "
-        SQL += "birthday = '" & pdr("birthday").ToString.Trim & "', "
-        SQL += "staffGrp_id = '" & pdr("staffGrp_id").ToString.Trim & "', "
-        SQL += "branch_id = '" & pdr("branch_id").ToString.Trim & "', "
-        SQL += "room_id = '" & pdr("room_id").ToString.Trim & "', "
-        SQL += "staff_name_tc = '" & pdr("staff_name_tc").ToString.Trim & "', "
-        SQL += "staff_name_sc = '" & pdr("staff_name_sc").ToString.Trim & "', "
-        SQL += "staff_name_en = '" & pdr("staff_name_en").ToString.Trim & "', "
-        SQL += "staff_login_name = AES_ENCRYPT('" & pdr("staff_login_name").ToString.Trim & "','" & psEncryptKey & "'), "
-        SQL += "staff_quest = AES_ENCRYPT('" & pdr("staff_quest").ToString.Trim & "','" & psEncryptKey & "'), "
-        SQL += "staff_answer = AES_ENCRYPT('" & pdr("staff_answer").ToString.Trim & "','" & psEncryptKey & "'), "
-        SQL += "staff_cmp_qualification = '" & pdr("staff_cmp_qualification").ToString.Trim & "', "
-        SQL += "staff_cmp_code = '" & pdr("staff_cmp_code").ToString.Trim & "', "
-        SQL += "staff_salary = '" & pdr("staff_salary").ToString.Trim & "', "
-        SQL += "staff_status = '" & pdr("staff_status").ToString.Trim & "', "
+        SQL += "id_type = '" & SqlText(pdr("id_type").ToString.Trim) & "', "
+        SQL += "id_number = '" & SqlText(pdr("id_number").ToString.Trim) & "', "
+        SQL += "duty_code = '" & SqlText(pdr("duty_code").ToString.Trim) & "', "
+        SQL += "duty_name = '" & SqlText(pdr("duty_name").ToString.Trim) & "', "
+        SQL += "duty_grade_code = '" & SqlText(pdr("duty_grade_code").ToString.Trim) & "', "
+        SQL += "duty_grade_name = '" & SqlText(pdr("duty_grade_name").ToString.Trim) & "', "
+        SQL += "staff_class = '" & SqlText(pdr("staff_class").ToString.Trim) & "', "
+        SQL += "staff_education_level = '" & SqlText(pdr("staff_education_level").ToString.Trim) & "', "
+        SQL += "birthday = '" & SqlText(pdr("birthday").ToString.Trim) & "', "
+        SQL += "staffGrp_id = '" & SqlText(pdr("staffGrp_id").ToString.Trim) & "', "
+        SQL += "branch_id = '" & SqlText(pdr("branch_id").ToString.Trim) & "', "
+        SQL += "room_id = '" & SqlText(pdr("room_id").ToString.Trim) & "', "
+        SQL += "staff_name_tc = '" & SqlText(pdr("staff_name_tc").ToString.Trim) & "', "
+        SQL += "staff_name_sc = '" & SqlText(pdr("staff_name_sc").ToString.Trim) & "', "
+        SQL += "staff_name_en = '" & SqlText(pdr("staff_name_en").ToString.Trim) & "', "
+        SQL += "staff_login_name = AES_ENCRYPT('" & SqlText(pdr("staff_login_name").ToString.Trim) & "','" & psEncryptKey & "'), "
+        SQL += "staff_quest = AES_ENCRYPT('" & SqlText(pdr("staff_quest").ToString.Trim) & "','" & psEncryptKey & "'), "
+        SQL += "staff_answer = AES_ENCRYPT('" & SqlText(pdr("staff_answer").ToString.Trim) & "','" & psEncryptKey & "'), "
+        SQL += "staff_cmp_qualification = '" & SqlText(pdr("staff_cmp_qualification").ToString.Trim) & "', "
+        SQL += "staff_cmp_code = '" & SqlText(pdr("staff_cmp_code").ToString.Trim) & "', "
+        SQL += "staff_salary = '" & SqlText(pdr("staff_salary").ToString.Trim) & "', "
+        SQL += "staff_status = '" & SqlText(pdr("staff_status").ToString.Trim) & "', "
         SQL += "location_id = '" & sLocationID & "', "
-        SQL += "update_by = '" & psStaff & "', "
+        SQL += "update_by = '" & SqlText(psStaff) & "', "
         SQL += "update_dt = NOW() "
-        SQL += "WHERE staff_id = '" & pdr("staff_id").ToString.Trim & "'"
+        SQL += "WHERE staff_id = '" & SqlText(pdr("staff_id").ToString.Trim) & "'"
 
         Return SQL
     End Function
@@ -81,11 +81,11 @@ Partial Public Class clsSQL
 
     Public Function updatePSW(ByVal pdr As DataRow, ByVal psStaff As String, ByVal psEncryptKey As String) As String
         SQL = "Update staff SET "
-        SQL += "staff_login_pw = AES_ENCRYPT('" & pdr("staff_login_pw").ToString.Trim & "','" & psEncryptKey & "'), "
+        SQL += "staff_login_pw = AES_ENCRYPT('" & SqlText(pdr("staff_login_pw").ToString.Trim) & "','" & psEncryptKey & "'), "
         SQL += "location_id = '" & sLocationID & "', "
-        SQL += "update_by = '" & psStaff & "', "
+        SQL += "update_by = '" & SqlText(psStaff) & "', "
         SQL += "update_dt = NOW() "
-        SQL += "WHERE staff_id = '" & pdr("staff_id").ToString.Trim & "'"
+        SQL += "WHERE staff_id = '" & SqlText(pdr("staff_id").ToString.Trim) & "'"
         Return SQL
     End Function
 
@@ -164,7 +164,7 @@ Partial Public Class clsSQL
         If sWhere.ToString.Length = 0 Then
             SQL = "SELECT * FROM `acupoint_method` ORDER BY acupMethod_order"
         Else
-            SQL = "SELECT * FROM `acupoint_method` WHERE acupMethod_chi_name = '" & sWhere & "' ORDER BY acupMethod_order"
+            SQL = "SELECT * FROM `acupoint_method` WHERE acupMethod_chi_name = '" & SqlText(sWhere) & "' ORDER BY acupMethod_order"
         End If
 
         Return SQL
@@ -175,7 +175,7 @@ Partial Public Class clsSQL
         If sWhere.ToString.Length = 0 Then
             SQL = "SELECT * FROM `acupoint_position` ORDER BY acupPos_order"
         Else
-            SQL = "SELECT * FROM `acupoint_position` WHERE acupPos_chi_name = '" & sWhere & "' ORDER BY acupPos_order"
+            SQL = "SELECT * FROM `acupoint_position` WHERE acupPos_chi_name = '" & SqlText(sWhere) & "' ORDER BY acupPos_order"
         End If
 
         Return SQL
@@ -243,7 +243,7 @@ Partial Public Class clsSQL
         SQL = SQL & " cmpWord_colB, "
         SQL = SQL & " cmpWord_colC, "
         SQL = SQL & " cmpWord_expired_dt, "
-        SQL = SQL & " PERIOD_DIFF(MONTH(cmpWord_expired_dt),MONTH(now())) as cmpWord_diff "
+        SQL = SQL & " PERIOD_DIFF(DATE_FORMAT(cmpWord_expired_dt,'%Y%m'),DATE_FORMAT(now(),'%Y%m')) as cmpWord_diff "
         SQL = SQL & " FROM `cmp_word_frequency`"
         SQL = SQL & " WHERE staff_id = '" & psStaffNo & "'"
         Return SQL
@@ -261,21 +261,21 @@ Partial Public Class clsSQL
             SQL = SQL & " `cmpWord_type`, `cmpWord_content`, "
             SQL = SQL & " `cmpWord_colA`, `cmpWord_colB`, `cmpWord_colC`, `cmpWord_expired_dt`) "
             SQL = SQL & " VALUES "
-            SQL = SQL & " ('" & psStaffNo & "', NOW(), "
-            SQL = SQL & " '" & psType & "', '" & psContent & "', "
+            SQL = SQL & " ('" & SqlText(psStaffNo) & "', NOW(), "
+            SQL = SQL & " '" & SqlText(psType) & "', '" & SqlText(psContent) & "', "
             SQL = SQL & " '1', '0', '0', '" & Format(Now.AddMonths(3), "yyyy/MM/dd") & "') "
         ElseIf psAction = "UPDATE" Then
             Select Case piCase
                 Case 3
-                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_colA`=`cmpWord_colA`+1 WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & psID & "'", "`cmpWord_type`= '" & psType & "' AND `cmpWord_content`= '" & psContent & "' AND`staff_id`='" & psStaffNo & "'")
+                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_colA`=`cmpWord_colA`+1 WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & SqlText(psID) & "'", "`cmpWord_type`= '" & SqlText(psType) & "' AND `cmpWord_content`= '" & SqlText(psContent) & "' AND`staff_id`='" & SqlText(psStaffNo) & "'")
                 Case 2
-                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_colA`=`cmpWord_colA`+1 ,`cmpWord_colB`=`cmpWord_colB`+1 WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & psID & "'", "`cmpWord_type`= '" & psType & "' AND `cmpWord_content`= '" & psContent & "' AND`staff_id`='" & psStaffNo & "'")
+                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_colA`=`cmpWord_colA`+1 ,`cmpWord_colB`=`cmpWord_colB`+1 WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & SqlText(psID) & "'", "`cmpWord_type`= '" & SqlText(psType) & "' AND `cmpWord_content`= '" & SqlText(psContent) & "' AND`staff_id`='" & SqlText(psStaffNo) & "'")
                 Case 1
-                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_colA`=`cmpWord_colA`+1, `cmpWord_colB`=`cmpWord_colb`+1, `cmpWord_colC`=`cmpWord_colC`+1 WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & psID & "'", "`cmpWord_type`= '" & psType & "' AND `cmpWord_content`= '" & psContent & "' AND`staff_id`='" & psStaffNo & "'")
+                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_colA`=`cmpWord_colA`+1, `cmpWord_colB`=`cmpWord_colb`+1, `cmpWord_colC`=`cmpWord_colC`+1 WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & SqlText(psID) & "'", "`cmpWord_type`= '" & SqlText(psType) & "' AND `cmpWord_content`= '" & SqlText(psContent) & "' AND`staff_id`='" & SqlText(psStaffNo) & "'")
                 Case 0
-                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_colA`=`cmpWord_colB`+1, `cmpWord_colB`=`cmpWord_colC`, `cmpWord_colC`=0, `cmpWord_expired_dt`='" & Format(Now.AddMonths(1), "yyyy/MM/dd") & "'  WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & psID & "'", "`cmpWord_type`= '" & psType & "' AND `cmpWord_content`= '" & psContent & "' AND`staff_id`='" & psStaffNo & "'")
+                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_colA`=`cmpWord_colB`+1, `cmpWord_colB`=`cmpWord_colC`, `cmpWord_colC`=0, `cmpWord_expired_dt`='" & Format(Now.AddMonths(1), "yyyy/MM/dd") & "'  WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & SqlText(psID) & "'", "`cmpWord_type`= '" & SqlText(psType) & "' AND `cmpWord_content`= '" & SqlText(psContent) & "' AND`staff_id`='" & SqlText(psStaffNo) & "'")
                 Case Is < 0
-                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_create_dt`=NOW(), `cmpWord_colA`=0, `cmpWord_colB`=0, `cmpWord_colC`=0, `cmpWord_expired_dt`='" & Format(Now.AddMonths(3), "yyyy/MM/dd") & "'  WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & psID & "'", "`cmpWord_type`= '" & psType & "' AND `cmpWord_content`= '" & psContent & "' AND`staff_id`='" & psStaffNo & "'")
+                    SQL = " UPDATE `cmp_word_frequency` SET `cmpWord_create_dt`=NOW(), `cmpWord_colA`=0, `cmpWord_colB`=0, `cmpWord_colC`=0, `cmpWord_expired_dt`='" & Format(Now.AddMonths(3), "yyyy/MM/dd") & "'  WHERE " & IIf(Not String.IsNullOrEmpty(psID), "cmpWord_id = '" & SqlText(psID) & "'", "`cmpWord_type`= '" & SqlText(psType) & "' AND `cmpWord_content`= '" & SqlText(psContent) & "' AND`staff_id`='" & SqlText(psStaffNo) & "'")
             End Select
         End If
         Return SQL

@@ -41,27 +41,27 @@ Partial Public Class clsSQL
     Public Function fetchUsageHistory(Optional pdtGenSetting As DataTable = Nothing) As String
         Dim iGranuleMonth As Integer = pdtGenSetting.Select("genSet_name = 'inv_autocal_granule_month'")(0)("genSet_val")
         Dim iHerbalMonth As Integer = pdtGenSetting.Select("genSet_name = 'inv_autocal_herbal_month'")(0)("genSet_val")
-        Dim granulestart As Date = Now.AddMonths(iGranuleMonth - 1)
+        Dim granulestart As Date = Now.AddMonths(-iGranuleMonth)
         Dim granuleend As Date = Now.AddMonths(-1)
-        Dim herbalstart As Date = Now.AddMonths(iHerbalMonth - 1)
+        Dim herbalstart As Date = Now.AddMonths(-iHerbalMonth)
         Dim herbalend As Date = Now.AddMonths(-1)
 
-        Dim psGranuleDateCondition As String = " AND MONTH(reg_start_time) >= '" & granulestart.Month & "' AND MONTH(reg_start_time) <= '" & granuleend.Month & "' AND YEAR(reg_start_time) = '" & granulestart.Year & "' AND YEAR(reg_start_time) = '" & granuleend.Year & "' "
-        Dim psHerbalDateCondition As String = " AND MONTH(reg_start_time) >= '" & herbalstart.Month & "' AND MONTH(reg_start_time) <= '" & herbalend.Month & "' AND YEAR(reg_start_time) = '" & herbalstart.Year & "' AND YEAR(reg_start_time) = '" & herbalend.Year & "' "
+        Dim psGranuleDateCondition As String = " AND DATE_FORMAT(reg_start_time, '%Y%m') BETWEEN '" & granulestart.ToString("yyyyMM") & "' AND '" & granuleend.ToString("yyyyMM") & "' "
+        Dim psHerbalDateCondition As String = " AND DATE_FORMAT(reg_start_time, '%Y%m') BETWEEN '" & herbalstart.ToString("yyyyMM") & "' AND '" & herbalend.ToString("yyyyMM") & "' "
 
         SQL = "SELECT "
         SQL += "h.herb_id, "
         SQL += "h.herb_pres_unit_" + msLang + " AS herb_pres_unit, "
         SQL += "h.herb_ratio, "
         SQL += "COALESCE(sum(pd.presDtl_qty),0) AS presDtl_qty, "
-        SQL += "IF(pd.presDtl_unit_" + msLang + " is null, h.herb_pres_unit_" + msLang + ", pd.presDtl_unit_" + msLang + ") AS presDtl_unit "
+        SQL += "IF(pd.presDtl_unit is null, h.herb_pres_unit_" + msLang + ", pd.presDtl_unit) AS presDtl_unit "
         SQL += " FROM herb h"
         SQL += " LEFT JOIN "
         SQL += " (select ppd.herb_id,"
         SQL += " COALESCE(format(sum(ppd.presDtl_qty),2),0) as presDtl_qty, "
         SQL += " ppd.presDtl_unit_" + msLang + " AS presDtl_unit "
         SQL += " from registration r, prescription p , prescription_detail ppd, herb h  "
-        SQL += " WHERE ppd.herb_id = h.herb_id AND p.pres_id = ppd.pres_id AND p.reg_id = r.reg_id AND herb_type = 0 "
+        SQL += " WHERE ppd.herb_id = h.herb_id AND p.pres_id = ppd.pres_id AND p.reg_id = r.reg_id AND herb_type = 1 "
 
         SQL += psGranuleDateCondition
 
@@ -72,12 +72,12 @@ Partial Public Class clsSQL
 
         SQL += " UNION "
 
-        SQL = "SELECT "
+        SQL += "SELECT "
         SQL += "h.herb_id, "
         SQL += "h.herb_pres_unit_" + msLang + " AS herb_pres_unit, "
         SQL += "h.herb_ratio, "
         SQL += "COALESCE(sum(pd.presDtl_qty),0) AS presDtl_qty, "
-        SQL += "IF(pd.presDtl_unit_" + msLang + " is null, h.herb_pres_unit_" + msLang + ", pd.presDtl_unit_" + msLang + ") AS presDtl_unit "
+        SQL += "IF(pd.presDtl_unit is null, h.herb_pres_unit_" + msLang + ", pd.presDtl_unit) AS presDtl_unit "
         SQL += " FROM herb h"
         SQL += " LEFT JOIN "
         SQL += " (select ppd.herb_id,"
@@ -85,6 +85,8 @@ Partial Public Class clsSQL
         SQL += " ppd.presDtl_unit_" + msLang + " AS presDtl_unit "
         SQL += " from registration r, prescription p , prescription_detail ppd, herb h  "
         SQL += " WHERE ppd.herb_id = h.herb_id AND p.pres_id = ppd.pres_id AND p.reg_id = r.reg_id AND herb_type = 0 "
+
+        SQL += psHerbalDateCondition
 
         SQL += " GROUP BY ppd.herb_id, presDtl_unit) pd "
         SQL += " ON h.herb_id = pd.herb_id  "

@@ -182,7 +182,7 @@ Partial Public Class clsSQL
 
         SQL = "INSERT INTO image ("
         SQL += "img_id, consult_id, create_by, create_dt, update_by, update_dt) VALUES ("
-        SQL += "'" & psImgID & "', '" & psConsultID & "', '" & psStaffName & "', NOW(), '" & psStaffName & "', NOW())"
+        SQL += "'" & quoteText(psImgID) & "', '" & quoteText(psConsultID) & "', '" & quoteText(psStaffName) & "', NOW(), '" & quoteText(psStaffName) & "', NOW())"
 
         Return SQL
     End Function
@@ -190,18 +190,18 @@ Partial Public Class clsSQL
 
         SQL = "INSERT INTO image_detail ("
         SQL += "img_id, consult_id, imgDtl_path, create_by, create_dt, update_by, update_dt) VALUES ("
-        SQL += "'" & psImgID & "', '" & psConsultID & "', '" & psImgPath & "', '" & psStaffName & "', NOW(), '" & psStaffName & "', NOW())"
+        SQL += "'" & quoteText(psImgID) & "', '" & quoteText(psConsultID) & "', '" & quoteText(psImgPath) & "', '" & quoteText(psStaffName) & "', NOW(), '" & quoteText(psStaffName) & "', NOW())"
 
         Return SQL
     End Function
     Public Function updateImageDetail(ByVal psImgID As String, ByVal psImgPath As String, ByVal psStaffName As String)
 
         SQL = "UPDATE image_detail SET "
-        SQL += "img_id = '" & psImgID & "', "
-        SQL += "imgDtl_path = '" & psImgPath & "', "
-        SQL += "update_by = '" & psStaffName & "', "
+        SQL += "img_id = '" & quoteText(psImgID) & "', "
+        SQL += "imgDtl_path = '" & quoteText(psImgPath) & "', "
+        SQL += "update_by = '" & quoteText(psStaffName) & "', "
         SQL += "update_dt = NOW() "
-        SQL += "WHERE img_id = '" & psImgID & "'"
+        SQL += "WHERE img_id = '" & quoteText(psImgID) & "'"
 
         Return SQL
     End Function
@@ -237,7 +237,7 @@ Partial Public Class clsSQL
 
             Case 0  'Access
 
-                SQL = "SELECT *, '' as pat_hkid_d, '' as pat_tel_1_d, '' as pat_tel_2_d FROM patient WHERE pat_id = '" & psPatID & "' AND pat_status = 1"
+                SQL = "SELECT *, '' as pat_hkid_d, '' as pat_tel_1_d, '' as pat_tel_2_d FROM patient WHERE pat_id = '" & quoteText(psPatID) & "' AND pat_status = 1"
 
             Case 1  'MySql/MariaDB
 
@@ -251,7 +251,7 @@ Partial Public Class clsSQL
                         SQL += " p.pat_sex, "
                 End Select
                 SQL += " convert(AES_DECRYPT(p.pat_hkid, '" & psEncryptKey & "'), char) as pat_hkid, "
-                SQL += " '' as pat_hkid_d, p.pat_tel_1, '' as pat_tel_1_d, p.pat_tel_2, '' as pat_tel_2_d, p.payGrp_id, p.pat_dob, p.pat_addr,p.pat_referal, p.pat_remark, p.pat_referal_other, p.pat_status FROM patient p WHERE p.pat_id = '" & psPatID & "' "
+                SQL += " '' as pat_hkid_d, p.pat_tel_1, '' as pat_tel_1_d, p.pat_tel_2, '' as pat_tel_2_d, p.payGrp_id, p.pat_dob, p.pat_addr,p.pat_referal, p.pat_remark, p.pat_referal_other, p.pat_status FROM patient p WHERE p.pat_id = '" & quoteText(psPatID) & "' "
                 If pbShowAll = False Then
                     SQL += " AND p.pat_status = 1 "
                 End If
@@ -269,7 +269,7 @@ Partial Public Class clsSQL
 
             Case 0  'Access
 
-                SQL = "SELECT * FROM patient WHERE pat_hkid = '" & psHKID & "' AND pat_status = 1"
+                SQL = "SELECT * FROM patient WHERE pat_hkid = '" & quoteText(psHKID) & "' AND pat_status = 1"
 
             Case 1  'MySql/MariaDB
 
@@ -283,7 +283,7 @@ Partial Public Class clsSQL
                         SQL += " pat_sex, "
                 End Select
                 SQL += " convert(AES_DECRYPT(pat_hkid, '" & psEncryptKey & "'), char) as pat_hkid, "
-                SQL += " '' as pat_hkid_d, pat_tel_1, '' as pat_tel_1_d, pat_tel_2, '' as pat_tel_2_d FROM patient WHERE pat_hkid = AES_ENCRYPT('" & psHKID & "', '" & psEncryptKey & "') and pat_id <> '" & psPatID & "' ORDER BY update_dt DESC"
+                SQL += " '' as pat_hkid_d, pat_tel_1, '' as pat_tel_1_d, pat_tel_2, '' as pat_tel_2_d FROM patient WHERE pat_hkid = AES_ENCRYPT('" & quoteText(psHKID) & "', '" & psEncryptKey & "') and pat_id <> '" & quoteText(psPatID) & "' ORDER BY update_dt DESC"
 
         End Select
 

@@ -77,9 +77,9 @@ Partial Public Class clsSQL
         ElseIf psPatID = "empty" Then
             SQL = "SELECT * FROM patient_allergy WHERE pat_id = 'empty_table'"
         ElseIf psPatID <> "" And psHerb = "" Then
-            SQL = "SELECT * FROM patient_allergy WHERE pat_id = '" & psPatID & "'"
+            SQL = "SELECT * FROM patient_allergy WHERE pat_id = '" & SqlText(psPatID) & "'"
         Else
-            SQL = "SELECT * FROM patient_allergy WHERE pat_id = '" & psPatID & "' and patAllergy_herb = '" & psHerb & "'"
+            SQL = "SELECT * FROM patient_allergy WHERE pat_id = '" & SqlText(psPatID) & "' and patAllergy_herb = '" & SqlText(psHerb) & "'"
         End If
 
         Return SQL
@@ -177,7 +177,7 @@ Partial Public Class clsSQL
 
         SQL += " WHERE c.pat_id = '" & psPatID & "' " & psFilter & " "
 
-        SQL += " GROUP BY DATE_FORMAT(consult_dt,'%Y/%m/%d %H:%i:%s')"
+        SQL += " GROUP BY " & IIf(type = 0, "FORMAT(consult_dt,'yyyy/MM/dd HH:mm:ss')", "DATE_FORMAT(consult_dt,'%Y/%m/%d %H:%i:%s')")
         SQL += " ORDER BY c.consult_dt DESC"
 
         Return SQL

@@ -55,8 +55,8 @@ Partial Public Class clsSQL
         SQL += " pay_status, location_id, "
         SQL += " create_by, create_dt, update_by, update_dt)"
         SQL += " VALUES"
-        SQL += " ('" & psPayNo & "' , '" & psRegNo & "','" & psPatNo & "','" & psStaffNo & "', '" & strPay_Staff_Name_tc & "', '" & strPay_Staff_Name_sc & "', '" & strPay_Staff_Name_en & "',"
-        SQL += " '" & sPayGrpName_tc & "', '" & sPayGrpName_sc & "', '" & sPayGrpName_en & "', '" & dTotAmt & "', '" & dDisAmt & "', '" & dProcAmt & "', '" & dReturn & "',"
+        SQL += " ('" & SqlText(psPayNo) & "' , '" & SqlText(psRegNo) & "','" & SqlText(psPatNo) & "','" & SqlText(psStaffNo) & "', '" & SqlText(strPay_Staff_Name_tc) & "', '" & SqlText(strPay_Staff_Name_sc) & "', '" & SqlText(strPay_Staff_Name_en) & "',"
+        SQL += " '" & SqlText(sPayGrpName_tc) & "', '" & SqlText(sPayGrpName_sc) & "', '" & SqlText(sPayGrpName_en) & "', '" & dTotAmt & "', '" & dDisAmt & "', '" & dProcAmt & "', '" & dReturn & "',"
         SQL += " '" & dExcludedTax & "', '" & pdr("pay_remark").ToString.Trim.Replace("'", "''") & "', "
         If Not (pdrPaymentMethod Is Nothing) Then
             SQL += " '" & pdrPaymentMethod("payMethod_name_tc").ToString.Replace("'", "''") & "', '" & pdrPaymentMethod("payMethod_name_sc").ToString.Replace("'", "''") & "', '" & pdrPaymentMethod("payMethod_name_en").ToString.Replace("'", "''") & "', "
@@ -70,14 +70,14 @@ Partial Public Class clsSQL
         End If
         SQL += IIf(pbCleanPayment, 0, IIf(iPaystatus = 0, IIf(pdr("pay_status").ToString = "", 0, pdr("pay_status")), iPaystatus)) & " ,"
         SQL += sLocationID & ", "
-        SQL += " '" & psCreateBy & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & psStaffName_tc & "', NOW())"
+        SQL += " '" & SqlText(psCreateBy) & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & SqlText(psStaffName_tc) & "', NOW())"
         pdr = Nothing
         Return SQL
 
     End Function
 
     Function UpdatePaymentColValue(ByVal psPayNo As String, ByVal colName As String, ByVal colNameValue As String)
-        Return String.Format("update payment set {0}='{1}' where pay_id='{2}'", colName, colNameValue, psPayNo)
+        Return String.Format("update payment set {0}='{1}' where pay_id='{2}'", colName, SqlText(colNameValue), SqlText(psPayNo))
     End Function
 
     Function InsertPaymentDtl(ByVal psPayNo As String _
@@ -105,17 +105,17 @@ Partial Public Class clsSQL
         SQL += " payDtl_prepaid,"
         SQL += " create_by, create_dt, update_by, update_dt)"
         SQL += " VALUES"
-        SQL += " ('" & psPayNo & "' , '" & pdr("payDtl_id") & "', '" & pdr("payDtl_order") & "',"
-        SQL += " '" & pdr("payDtl_type").ToString.Replace("'", "''") & "','" & pdr("payDtl_class") & "',"
-        SQL += " '" & pdr("payGrp_id") & "','" & pdr("payItem_id") & "','" & pdr("patpack_id") & "',"
+        SQL += " ('" & SqlText(psPayNo) & "' , '" & SqlText(pdr("payDtl_id")) & "', '" & SqlText(pdr("payDtl_order")) & "',"
+        SQL += " '" & pdr("payDtl_type").ToString.Replace("'", "''") & "','" & SqlText(pdr("payDtl_class")) & "',"
+        SQL += " '" & SqlText(pdr("payGrp_id")) & "','" & SqlText(pdr("payItem_id")) & "','" & SqlText(pdr("patpack_id")) & "',"
         SQL += " '" & pdr("payDtl_name_tc").ToString.Replace("'", "''") & "', '" & pdr("payDtl_name_sc").ToString.Replace("'", "''") & "','" & pdr("payDtl_name_en").ToString.Replace("'", "''") & "',"
         SQL += " '" & pdr("payDtl_amt") & "','" & IIf(pdr("patpack_used").ToString = "", 0, pdr("patpack_used")) & "', "
-        SQL += " '" & pdr("payDtl_formula") & "','" & pdr("payDtl_val") & "','" & pdr("payDtl_subtotal") & "',"
+        SQL += " '" & SqlText(pdr("payDtl_formula")) & "','" & pdr("payDtl_val") & "','" & pdr("payDtl_subtotal") & "',"
         SQL += " '" & pdr("payDtl_prepaid_amt") & "',"
         SQL += " '" & pdr("payDtl_staff_tc").ToString.Replace("'", "''") & "', '" & pdr("payDtl_staff_sc").ToString.Replace("'", "''") & "', '" & pdr("payDtl_staff_en").ToString.Replace("'", "''") & "',"
         SQL += sLocationID & ", "
-        SQL += " '" & pdr("payDtl_prepaid") & "', "
-        SQL += " '" & psCreateBy & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & psStaffName & "', NOW())"
+        SQL += " '" & SqlText(pdr("payDtl_prepaid")) & "', "
+        SQL += " '" & SqlText(psCreateBy) & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & SqlText(psStaffName) & "', NOW())"
         pdr = Nothing
         Return SQL
 
@@ -146,14 +146,14 @@ Partial Public Class clsSQL
         SQL += " patpack_expiry_dt, location_id, "
         SQL += " create_by, create_dt, update_by, update_dt)"
         SQL += " VALUES"
-        SQL += " ('" & pdr("pat_id") & "','" & pdr("pay_id") & "',"
-        SQL += " '" & pdr("patpack_id") & "','" & pdr("payDtl_id") & "',"
+        SQL += " ('" & SqlText(pdr("pat_id")) & "','" & SqlText(pdr("pay_id")) & "',"
+        SQL += " '" & SqlText(pdr("patpack_id")) & "','" & SqlText(pdr("payDtl_id")) & "',"
         SQL += " '" & pdr("patpack_pack_name_tc").ToString.Replace("'", "''") & "','" & pdr("patpack_pack_name_sc").ToString.Replace("'", "''") & "','" & pdr("patpack_pack_name_en").ToString.Replace("'", "''") & "','" & pdr("patpack_packDtl_name_tc").ToString.Replace("'", "''") & "','" & pdr("patpack_packDtl_name_sc").ToString.Replace("'", "''") & "','" & pdr("patpack_packDtl_name_en").ToString.Replace("'", "''") & "', "
         SQL += " '" & pdr("patpack_packDtl_amt") & "',"
         SQL += " '" & pdr("patpack_total") - pdr("patpack_used") & "','" & pdr("patpack_total") & "',"
         SQL += " '" & CDate(pdr("patpack_expiry_dt")).ToString("yyyy/MM/dd") & "', "
         SQL += sLocationID & ", "
-        SQL += " '" & psCreateBy & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & psStaffName & "', NOW())"
+        SQL += " '" & SqlText(psCreateBy) & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & SqlText(psStaffName) & "', NOW())"
         pdr = Nothing
         Return SQL
 
@@ -181,14 +181,14 @@ Partial Public Class clsSQL
         SQL += " patpack_expiry_dt, location_id, "
         SQL += " create_by, create_dt, update_by, update_dt)"
         SQL += " VALUES"
-        SQL += " ('" & pdr("pat_id") & "','" & pdr("pay_id") & "',"
-        SQL += " '" & pdr("patpack_id") & "','" & pdr("payDtl_id") & "',"
+        SQL += " ('" & SqlText(pdr("pat_id")) & "','" & SqlText(pdr("pay_id")) & "',"
+        SQL += " '" & SqlText(pdr("patpack_id")) & "','" & SqlText(pdr("payDtl_id")) & "',"
         SQL += " '" & pdr("patpack_pack_name_tc").ToString.Replace("'", "''") & "','" & pdr("patpack_pack_name_sc").ToString.Replace("'", "''") & "','" & pdr("patpack_pack_name_en").ToString.Replace("'", "''") & "','" & pdr("patpack_packDtl_name_tc").ToString.Replace("'", "''") & "','" & pdr("patpack_packDtl_name_sc").ToString.Replace("'", "''") & "','" & pdr("patpack_packDtl_name_en").ToString.Replace("'", "''") & "', "
         SQL += " '" & pdr("patpack_packDtl_amt") & "',"
         SQL += " '" & pdr("patpack_total") - pdr("patpack_used") & "','" & pdr("patpack_total") & "',"
         SQL += " '" & CDate(pdr("patpack_expiry_dt")).ToString("yyyy/MM/dd") & "', "
         SQL += sLocationID & ", "
-        SQL += " '" & psCreateBy & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & psStaffName & "', NOW())"
+        SQL += " '" & SqlText(psCreateBy) & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & SqlText(psStaffName) & "', NOW())"
         pdr = Nothing
         Return SQL
 
@@ -209,13 +209,13 @@ Partial Public Class clsSQL
         pdr.RejectChanges()
         SQL = "UPDATE patient_package "
         SQL += " SET patpack_used = patpack_used + " & pdr("patpack_used") - iPre & ", "
-        SQL += " update_by = '" & psStaffName & "',"
+        SQL += " update_by = '" & SqlText(psStaffName) & "',"
         SQL += " update_dt = NOW(), "
         SQL += " location_id = " & sLocationID & " "
-        SQL += " WHERE pat_id = '" & pdr("pat_id") & "' "
-        SQL += " AND pay_id = '" & pdr("pay_id") & "' "
-        SQL += " AND patpack_id = '" & pdr("patpack_id") & "' "
-        SQL += " AND payDtl_id = '" & pdr("payDtl_id") & "' "
+        SQL += " WHERE pat_id = '" & SqlText(pdr("pat_id")) & "' "
+        SQL += " AND pay_id = '" & SqlText(pdr("pay_id")) & "' "
+        SQL += " AND patpack_id = '" & SqlText(pdr("patpack_id")) & "' "
+        SQL += " AND payDtl_id = '" & SqlText(pdr("payDtl_id")) & "' "
         pdr = Nothing
         Return SQL
 

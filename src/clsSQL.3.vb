@@ -30,7 +30,7 @@ Partial Public Class clsSQL
                 ' With a type other than 0 or 1, order 2 adds no ORDER BY at all.
                 Select Case type
                     Case 0
-                        SQL_order = " ORDER BY iif(h.herb_combo = 1, 2, 1) " & sSortBy & ", herb_name_tc, herb_stk_no "
+                        SQL_order = " ORDER BY iif(h.herb_combo = -1, 2, 1) " & sSortBy & ", herb_name_tc, herb_stk_no "
                     Case 1
                         SQL_order = " ORDER BY if(h.herb_combo = 1, 2, 1) " & sSortBy & ", herb_name_tc, herb_stk_no "
                 End Select
@@ -72,18 +72,18 @@ Partial Public Class clsSQL
                 ' columns elsewhere still need a real suffix.
                 Select Case msLang
                     Case "tc"
-                        ' herb_combo = 1 means combo; any other value, including null, gets
+                        ' herb_combo = -1 (Access's True) means combo; any other value, including null, gets
                         ' the single label.
-                        SQL &= " iif(h.herb_combo = 1, '複', '單') as herb_combo , "
+                        SQL &= " iif(h.herb_combo = -1, '複', '單') as herb_combo , "
                     Case "sc"
-                        SQL &= " iif(h.herb_combo = 1, '复', '单') as herb_combo , "
+                        SQL &= " iif(h.herb_combo = -1, '复', '单') as herb_combo , "
                     Case "en"
-                        SQL &= " iif(h.herb_combo = 1, 'Combo', 'Single') as herb_combo , "
+                        SQL &= " iif(h.herb_combo = -1, 'Combo', 'Single') as herb_combo , "
                     Case Else
-                        SQL &= " iif(h.herb_combo = 1, '複', '單') as herb_combo , "
+                        SQL &= " iif(h.herb_combo = -1, '複', '單') as herb_combo , "
                 End Select
                 ' Same 2/1 mapping as the order-2 sort key.
-                SQL &= " iif(h.herb_combo = 1, 2, 1) as chk_herb_combo , "
+                SQL &= " iif(h.herb_combo = -1, 2, 1) as chk_herb_combo , "
             Case 1
                 Select Case msLang
                     Case "tc"

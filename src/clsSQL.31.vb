@@ -106,7 +106,7 @@ Partial Public Class clsSQL
                 sOrderType = "desc"
                 Select Case type
                     Case 0
-                        sSort = " ORDER BY iif(h.herb_combo = 1, 2, 1) " & sOrderType & ", herb_name_" & msLang & IIf(msLang = "en", "_" & psItemEngName, "") & ", herb_stk_no "
+                        sSort = " ORDER BY iif(h.herb_combo = -1, 2, 1) " & sOrderType & ", herb_name_" & msLang & IIf(msLang = "en", "_" & psItemEngName, "") & ", herb_stk_no "
                     Case 1
                         sSort = " ORDER BY if(h.herb_combo = 1, 2, 1) " & sOrderType & ", herb_name_" & msLang & IIf(msLang = "en", "_" & psItemEngName, "") & ", herb_stk_no "
                 End Select

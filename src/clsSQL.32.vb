@@ -19,28 +19,28 @@ Partial Public Class clsSQL
                 SQL += " `cmpAcupGrp_order`, "
                 SQL += " `create_by`, `create_dt`, `update_by`, `update_dt`) "
                 SQL += " VALUES "
-                SQL += " ('" + sMaxID + "', "
-                SQL += " '" + psLocationID + "', "
-                SQL += " '" + drCMPAcupGrp("staff_id").ToString() + "', "
-                SQL += " '" + drCMPAcupGrp("cmpAcupGrp_name").ToString.Replace("'", "''") + "', "
-                SQL += " '" + drCMPAcupGrp("cmpAcupGrp_order").ToString() + "', "
-                SQL += " '" + drCMPAcupGrp("create_by").ToString().Replace("'", "''") + "', NOW(), '" + drCMPAcupGrp("update_by").ToString.Replace("'", "''") + "', NOW())"
+                SQL += " ('" + SqlText(sMaxID) + "', "
+                SQL += " '" + SqlText(psLocationID) + "', "
+                SQL += " '" + SqlText(drCMPAcupGrp("staff_id").ToString()) + "', "
+                SQL += " '" + SqlText(drCMPAcupGrp("cmpAcupGrp_name").ToString) + "', "
+                SQL += " '" + SqlText(drCMPAcupGrp("cmpAcupGrp_order").ToString()) + "', "
+                SQL += " '" + SqlText(drCMPAcupGrp("create_by").ToString()) + "', NOW(), '" + SqlText(drCMPAcupGrp("update_by").ToString) + "', NOW())"
 
                 ' Update
             Case 1
                 SQL = " UPDATE `cmp_acupoint_group` SET "
-                SQL += " `cmpAcupGrp_name`='" + drCMPAcupGrp("cmpAcupGrp_name").ToString.Replace("'", "''") + "', "
-                SQL += " `cmpAcupGrp_order`='" + drCMPAcupGrp("cmpAcupGrp_order").ToString + "', "
-                SQL += " `location_id`='" + psLocationID + "', "
-                SQL += " `update_by`='" + drCMPAcupGrp("update_by").ToString.Replace("'", "''") + "', "
+                SQL += " `cmpAcupGrp_name`='" + SqlText(drCMPAcupGrp("cmpAcupGrp_name").ToString) + "', "
+                SQL += " `cmpAcupGrp_order`='" + SqlText(drCMPAcupGrp("cmpAcupGrp_order").ToString) + "', "
+                SQL += " `location_id`='" + SqlText(psLocationID) + "', "
+                SQL += " `update_by`='" + SqlText(drCMPAcupGrp("update_by").ToString) + "', "
                 SQL += " `update_dt`= NOW() "
-                SQL += " WHERE (`cmpAcupGrp_id`='" + drCMPAcupGrp("cmpAcupGrp_id").ToString() + "') "
-                SQL += " AND (`staff_id`='" + drCMPAcupGrp("staff_id").ToString.Replace("'", "''") + "')"
+                SQL += " WHERE (`cmpAcupGrp_id`='" + SqlText(drCMPAcupGrp("cmpAcupGrp_id").ToString()) + "') "
+                SQL += " AND (`staff_id`='" + SqlText(drCMPAcupGrp("staff_id").ToString) + "')"
 
                 ' Delete
             Case 2
                 SQL = " DELETE FROM `cmp_acupoint_group` "
-                SQL += " WHERE (`cmpAcupGrp_id`='" + psID + "') "
+                SQL += " WHERE (`cmpAcupGrp_id`='" + SqlText(psID) + "') "
 
         End Select
         drCMPAcupGrp = Nothing
@@ -82,7 +82,7 @@ Partial Public Class clsSQL
                 SQL += " '" + psLocationID + "', "
                 SQL += " '" + sGrpMaxID + "', "
                 SQL += " '" + drCMPAcupMain("cmpAcup_name").ToString.Replace("'", "''") + "', "
-                SQL += " '" + drCMPAcupMain("cmpAcup_stk_no").ToString() + "', "
+                SQL += " '" + SqlText(drCMPAcupMain("cmpAcup_stk_no").ToString()) + "', "
                 SQL += " '" + drCMPAcupMain("cmpAcup_pinyin").ToString().Replace("'", "''") + "', "
                 SQL += " '" + drCMPAcupMain("cmpAcup_remark").ToString().Replace("'", "''") + "', "
                 SQL += " '" + drCMPAcupMain("cmpAcup_order").ToString + "', "
@@ -91,7 +91,7 @@ Partial Public Class clsSQL
             Case 1
                 SQL = " UPDATE `cmp_acupoint` SET "
                 SQL += " `cmpAcup_name`='" + drCMPAcupMain("cmpAcup_name").ToString.Replace("'", "''") + "', "
-                SQL += " `cmpAcup_stk_no`='" + drCMPAcupMain("cmpAcup_stk_no").ToString + "', "
+                SQL += " `cmpAcup_stk_no`='" + SqlText(drCMPAcupMain("cmpAcup_stk_no").ToString) + "', "
                 SQL += " `cmpAcup_pinyin`='" + drCMPAcupMain("cmpAcup_pinyin").ToString.Replace("'", "''") + "', "
                 SQL += " `cmpAcup_remark`='" + drCMPAcupMain("cmpAcup_remark").ToString.Replace("'", "''") + "', "
                 SQL += " `cmpAcup_order`='" + drCMPAcupMain("cmpAcup_order").ToString + "', "
@@ -144,7 +144,7 @@ Partial Public Class clsSQL
                 SQL += " `cmpAcupDtl_order`, "
                 SQL += " `create_by`, `create_dt`, `update_by`, `update_dt`) "
                 SQL += " VALUES "
-                SQL += " (" + psLocationID + ", "
+                SQL += " ('" + psLocationID + "', "
                 SQL += " '" + sMaxID + "', "
                 SQL += " '" + drCMPAcupDtl("cmpAcupDtl_grp_id").ToString() + "', "
                 SQL += " '" + drCMPAcupDtl("cmpAcupDtl_main_id").ToString() + "', "

@@ -246,7 +246,7 @@ Partial Public Class clsSQL
     Function redispense_getRedispList(ByVal psPatID As String)
         SQL = " SELECT p.* FROM prescription p, registration r "
         SQL &= " WHERE r.pat_id ='" & psPatID & "' AND r.reg_id = p.reg_id AND p.pres_redispense = 1 "
-        SQL &= " AND (pres_redispense_expiry_date >= NOW() OR IF(pres_redispense_times IS NULL,0,pres_redispense_times) < pres_redispense_total_times)"
+        SQL &= " AND (pres_redispense_expiry_date >= NOW() AND IF(pres_redispense_times IS NULL,0,pres_redispense_times) < pres_redispense_total_times)"
 
         Return SQL
     End Function
@@ -256,7 +256,7 @@ Partial Public Class clsSQL
         SQL = " SELECT pd.* FROM prescription p, registration r,prescription_detail pd "
         SQL &= " WHERE r.pat_id ='" & psPatID & "' AND r.reg_id = p.reg_id "
         SQL &= " AND p.pres_redispense = 1 AND p.pres_id = pd.pres_id"
-        SQL &= " AND (pres_redispense_expiry_date >= NOW() OR IF(pres_redispense_times IS NULL,0,pres_redispense_times) < pres_redispense_total_times)"
+        SQL &= " AND (pres_redispense_expiry_date >= NOW() AND IF(pres_redispense_times IS NULL,0,pres_redispense_times) < pres_redispense_total_times)"
 
         Return SQL
     End Function

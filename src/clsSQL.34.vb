@@ -37,7 +37,7 @@ Partial Public Class clsSQL
                     Case 0
                         ' Combination herbs map to 2, so the descending sort lists them before
                         ' single herbs.
-                        strOrderBy = " ORDER BY iif(h.herb_combo = 1, 2, 1) " & SortingSeq & ", herb_chi_name, herb_stk_no "
+                        strOrderBy = " ORDER BY iif(h.herb_combo = -1, 2, 1) " & SortingSeq & ", herb_chi_name, herb_stk_no "
                     Case 1
                         strOrderBy = " ORDER BY if(h.herb_combo = 1, 2, 1) " & SortingSeq & ", herb_chi_name, herb_stk_no "
                 End Select

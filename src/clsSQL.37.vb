@@ -274,7 +274,7 @@ Partial Public Class clsSQL
             If (psCMPCode.Length > 0) Then
                 SQL &= " AND r.staff_id = '" & EscapeSqlText(psCMPCode) & "'"
             End If
-            If (psMethod <> "全部" And psMethod <> "All") Then
+            If (psMethod <> "全部" And psMethod <> "All" And psMethod <> "") Then
                 SQL &= " AND pay.pay_method_" & msLang & " = '" & EscapeSqlText(psMethod) & "'"
             End If
             SQL &= " ORDER BY pd.pay_id, pd.payDtl_type"

@@ -27,7 +27,7 @@ Partial Public Class clsSQL
             SQL += " AND p.pay_void_status = 0"
         End If
 
-        If psPayMethod <> "全部" And psPayMethod <> "All" Then
+        If psPayMethod <> "全部" And psPayMethod <> "All" And psPayMethod <> "" Then
             SQL += " AND p.pay_method_" & msLang & " = '" & Replace(Replace(psPayMethod, "\", "\\"), "'", "''") & "' "
         End If
 

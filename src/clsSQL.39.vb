@@ -52,6 +52,7 @@ Partial Public Class clsSQL
         ' 1 splits the day by the shift times and duty flags of the schedule table. Any other
         ' value uses fixed cut-offs at 14:30 and 19:00 and no schedule at all.
         If piScheUsed = 1 Then
+            Dim sLatestSchedule As String = " and s.schedule_id = (SELECT max(schedule_id) FROM schedule WHERE location_id = s.location_id and date_format(create_dt, '%Y/%m/%d') <= date_format(NOW(), '%Y/%m/%d'))"
 
             ' msLang picks the labels and also the payDtl_name_ column suffix further down, so it
             ' is expected to be tc, sc or en. Every SELECT joined by UNION must give item_name,
@@ -77,9 +78,8 @@ Partial Public Class clsSQL
             '--------------------
 
             SQL &= " FROM"
-            ' Schedule is joined on location alone. Only the location filter below narrows it to a
-            ' single schedule row.
-            SQL &= " ((payment p LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id)"
+            ' Schedule is joined on location and narrowed to that location's latest schedule row.
+            SQL &= " ((payment p LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
             SQL &= " WHERE "
 
             '2015-04-11
@@ -122,7 +122,7 @@ Partial Public Class clsSQL
             SQL &= " COALESCE(sum(if(date_format(r.reg_start_time, '%H:%i') >= date_format(s.schedule_night_start_time, '%H:%i') and date_format(r.reg_start_time, '%H:%i') <= date_format(s.schedule_night_end_time, '%H:%i') and s.schedule_night_duty = 1, pd.payDtl_prepaid_amt, 0)), 0) as amt_night"
 
             SQL &= " FROM"
-            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id)"
+            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
             SQL &= " WHERE "
 
             If Not psLocationId = "0" Then
@@ -169,7 +169,7 @@ Partial Public Class clsSQL
             SQL &= " COALESCE(sum(if(date_format(r.reg_start_time, '%H:%i') >= date_format(s.schedule_night_start_time, '%H:%i') and date_format(r.reg_start_time, '%H:%i') <= date_format(s.schedule_night_end_time, '%H:%i') and s.schedule_night_duty = 1 and pd.payDtl_type = '診金' AND pd.payDtl_class = 'PAYMENT', pd.payDtl_subTotal, 0)), 0) as amt_night"
 
             SQL &= " FROM"
-            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id)"
+            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
             SQL &= " WHERE "
 
             If Not psLocationId = "0" Then
@@ -211,7 +211,7 @@ Partial Public Class clsSQL
             SQL &= " COALESCE(sum(if(date_format(r.reg_start_time, '%H:%i') >= date_format(s.schedule_night_start_time, '%H:%i') and date_format(r.reg_start_time, '%H:%i') <= date_format(s.schedule_night_end_time, '%H:%i') and s.schedule_night_duty = 1 and pd.payDtl_type = '藥費' AND pd.payDtl_class = 'PAYMENT', pd.payDtl_subTotal, 0)), 0) as amt_night"
 
             SQL &= " FROM"
-            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id)"
+            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
             SQL &= " WHERE "
 
             If Not psLocationId = "0" Then
@@ -253,7 +253,7 @@ Partial Public Class clsSQL
             SQL &= " COALESCE(sum(if(date_format(r.reg_start_time, '%H:%i') >= date_format(s.schedule_night_start_time, '%H:%i') and date_format(r.reg_start_time, '%H:%i') <= date_format(s.schedule_night_end_time, '%H:%i') and s.schedule_night_duty = 1 and pd.payDtl_type = '針灸' AND pd.payDtl_class = 'PAYMENT', pd.payDtl_subTotal, 0)), 0) as amt_night"
 
             SQL &= " FROM"
-            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id)"
+            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
             SQL &= " WHERE "
 
             If Not psLocationId = "0" Then
@@ -294,7 +294,7 @@ Partial Public Class clsSQL
             SQL &= " COALESCE(sum(if(date_format(r.reg_start_time, '%H:%i') >= date_format(s.schedule_night_start_time, '%H:%i') and date_format(r.reg_start_time, '%H:%i') <= date_format(s.schedule_night_end_time, '%H:%i') and s.schedule_night_duty = 1 and pd.payDtl_type = '推拿' AND pd.payDtl_class = 'PAYMENT', pd.payDtl_subTotal, 0)), 0) as amt_night"
 
             SQL &= " FROM"
-            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id)"
+            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
             SQL &= " WHERE "
 
             If Not psLocationId = "0" Then
@@ -328,7 +328,7 @@ Partial Public Class clsSQL
             SQL &= " COALESCE(sum(if(date_format(r.reg_start_time, '%H:%i') >= date_format(s.schedule_night_start_time, '%H:%i') and date_format(r.reg_start_time, '%H:%i') <= date_format(s.schedule_night_end_time, '%H:%i') and s.schedule_night_duty = 1 and pd.payDtl_type = '套票', pd.payDtl_subTotal, 0)), 0) as amt_night"
 
             SQL &= " FROM"
-            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id)"
+            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
             SQL &= " WHERE "
 
             If Not psLocationId = "0" Then
@@ -366,7 +366,7 @@ Partial Public Class clsSQL
 
 
             SQL &= " FROM"
-            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id)"
+            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
             SQL &= " WHERE "
             If Not psLocationId = "0" Then
                 SQL &= " p.location_id = " & psLocationId & " and " & _
@@ -401,7 +401,7 @@ Partial Public Class clsSQL
 
 
             SQL &= " FROM"
-            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id)"
+            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
 
             SQL &= " WHERE "
 
@@ -430,7 +430,7 @@ Partial Public Class clsSQL
             SQL &= " COALESCE(sum(if(date_format(r.reg_start_time, '%H:%i') >= date_format(s.schedule_pm_start_time, '%H:%i') and date_format(r.reg_start_time, '%H:%i') < date_format(s.schedule_pm_end_time, '%H:%i') and s.schedule_pm_duty = 1 and pd.payDtl_class = 'DISCOUNT', pd.payDtl_subTotal, 0)),0) as amt_pm, "
             SQL &= " COALESCE(sum(if(date_format(r.reg_start_time, '%H:%i') >= date_format(s.schedule_night_start_time, '%H:%i') and date_format(r.reg_start_time, '%H:%i') <= date_format(s.schedule_night_end_time, '%H:%i') and s.schedule_night_duty = 1 and pd.payDtl_class = 'DISCOUNT', pd.payDtl_subTotal, 0)),0) as amt_night "
             SQL &= " FROM "
-            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id) "
+            SQL &= " (((payment_detail pd LEFT JOIN payment p ON pd.pay_id = p.pay_id) LEFT JOIN registration r ON p.reg_id = r.reg_id) LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ") "
             SQL &= " WHERE "
             If Not psLocationId = "0" Then
                 SQL &= " p.location_id = " & psLocationId & " and " & _
@@ -472,7 +472,7 @@ Partial Public Class clsSQL
             ' Voucher-class detail. Only the total row leaves the latter out.
             SQL &= " FROM (((voucher pd LEFT JOIN payment p ON pd.pay_id = p.pay_id)"
             SQL &= " LEFT JOIN registration r ON p.reg_id = r.reg_id)"
-            SQL &= " LEFT JOIN schedule s on r.location_id = s.location_id)"
+            SQL &= " LEFT JOIN schedule s on r.location_id = s.location_id" & sLatestSchedule & ")"
 
             SQL &= " WHERE "
 
@@ -537,7 +537,7 @@ Partial Public Class clsSQL
             SQL &= " (((payment_detail pd"
             SQL &= " LEFT JOIN payment p ON pd.pay_id = p.pay_id)"
             SQL &= " LEFT JOIN registration r ON p.reg_id = r.reg_id)"
-            SQL &= " LEFT JOIN schedule s ON r.location_id = s.location_id)"
+            SQL &= " LEFT JOIN schedule s ON r.location_id = s.location_id" & sLatestSchedule & ")"
             ' 1=1 lets every later condition start with "and", whether or not the location part is
             ' added.
             SQL &= " WHERE 1=1"
@@ -576,7 +576,7 @@ Partial Public Class clsSQL
             SQL &= " voucher v"
             SQL &= " LEFT JOIN payment pay ON v.pay_id = pay.pay_id"
             SQL &= " LEFT JOIN registration reg ON v.reg_id = reg.reg_id"
-            SQL &= " LEFT JOIN schedule s ON reg.location_id = s.location_id"
+            SQL &= " LEFT JOIN schedule s ON reg.location_id = s.location_id" & sLatestSchedule
             SQL &= " WHERE"
             ' Payments that already have a Voucher-class detail are left out, because tempA
             ' already sums that detail. The subquery takes the same day, location and void filters

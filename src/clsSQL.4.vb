@@ -208,7 +208,7 @@ Partial Public Class clsSQL
             End If
 
             SQL += " and pd.herb_id=h.herb_id and pd.herb_id=cs.herb_id "
-            SQL += " and cs.location_id = " & sLocationID
+            SQL += " and cs.location_id = " & sDispLocationID
             SQL += " ORDER BY pd.presDtl_order"
         End If
         Return SQL

@@ -129,7 +129,7 @@ Partial Public Class clsSQL
         SQL = SQL & "WHERE "
         SQL = SQL & "s.stkIn_id = '" & Replace(psSI_no, "'", "''") & "' AND "
         SQL = SQL & "sd.stkInDtl_confirm_qty > 0 "
-        SQL = SQL & "group by sd.herb_id "
+        SQL = SQL & "group by sd.herb_id" & IIf(type = 0, ", h.herb_name_" & msLang & IIf(msLang = "en", IIf(psItemEngName = "lt", "_lt", "_py"), "") & ", h.herb_pinyin, sd.stkInDtl_herb_brand_" & msLang & ", h.herb_combo, sd.stkInDtl_herb_unit_" & msLang & ", sd.stkInDtl_confirm_unit_" & msLang, "") & " "
 
         SQL = SQL & "UNION ALL "
 
@@ -199,12 +199,12 @@ Partial Public Class clsSQL
 
     ''' <summary>
     ''' Grouping by herb_id merges repeated detail lines for one herb, summing current stock and
-    ''' confirmed quantity. The IF here has no type branch.
+    ''' confirmed quantity. The name test is spelled IIF for type 0 and IF otherwise.
     ''' </summary>
     Public Function report_fetchSSDetail(ByVal psSI_no As String, ByVal psItemEngName As String) As String
         SQL = "SELECT "
         SQL = SQL + "h.herb_id as herb_id, "
-        SQL = SQL & "IF(h.herb_name_" & msLang & IIf(msLang = "en", IIf(psItemEngName = "lt", "_lt", "_py"), "") & " IS NULL,h.herb_pinyin,h.herb_name_" & msLang & IIf(msLang = "en", IIf(psItemEngName = "lt", "_lt", "_py"), "") & ") AS herb_name, "
+        SQL = SQL & IIf(type = 0, "IIF", "IF") & "(h.herb_name_" & msLang & IIf(msLang = "en", IIf(psItemEngName = "lt", "_lt", "_py"), "") & " IS NULL,h.herb_pinyin,h.herb_name_" & msLang & IIf(msLang = "en", IIf(psItemEngName = "lt", "_lt", "_py"), "") & ") AS herb_name, "
         SQL = SQL + "h.herb_brand_" + msLang + " as herb_brand, "
         SQL = SQL + "h.herb_stk_unit_" + msLang + " as stkShiftDtl_herb_unit, "
         SQL = SQL + "s.stkShiftDtl_shift_qty as stkShiftDtl_shift_qty, "

@@ -226,7 +226,7 @@ Partial Public Class clsSQL
         SQL = SQL & " UNION "
 
         SQL = SQL & " SELECT r.reg_start_time,"
-        SQL = SQL & " DATE_FORMAT( r.reg_start_time,'%Y/%m/%d') AS short_dt,"
+        SQL = SQL & IIf(type = 0, " FORMAT(r.reg_start_time, 'yyyy/MM/dd')", " DATE_FORMAT( r.reg_start_time,'%Y/%m/%d')") & " AS short_dt,"
         SQL = SQL & " pay.pay_id,"
         SQL = SQL & " '" & ChrW(37291) & ChrW(30274) & ChrW(21173) & "' AS payDtl_type,"        ' Voucher
         ' Vouchers reduce income, so quantity 2 at 50 each gives -100.

@@ -89,11 +89,12 @@ Partial Public Class clsSQL
         End If
         ' Only payments with pay_status 1, 2 or 3 are counted in every branch.
         SQL += " AND pay.pay_status in (1,2,3) "
-        ' Discounts come from the fifth SELECT and vouchers from the voucher table. PACKAGEDETAIL
-        ' is left out in most branches.
+        ' Discounts and tax come from the fifth SELECT and vouchers from the voucher table.
+        ' PACKAGEDETAIL is left out in most branches.
         SQL += " AND pd.payDtl_class <> 'PACKAGEDETAIL'"
         SQL += " AND pd.payDtl_class <> 'DISCOUNT'"
         SQL += " AND pd.payDtl_class <> 'VOUCHER'"
+        SQL += " AND pd.payDtl_class <> 'TAX'"
         ' Month filter by string compare. psMonth must already be two digits.
         SQL += " AND DATE_Format(reg.reg_start_time, '%Y/%m') = '" & psYear & "/" & psMonth & "'"
         If psCMPCode.Length > 0 Then
@@ -239,8 +240,7 @@ Partial Public Class clsSQL
         End If
         SQL += " GROUP BY DATE_Format(reg.reg_start_time, '%Y/%m/%d'), pd.payDtl_name_" & msLang
         SQL += " UNION"
-        ' One subtotal row per day: prepaid plus amount. Compared with the first SELECT, it also
-        ' leaves out TAX.
+        ' One subtotal row per day: prepaid plus amount, over the same classes as the first SELECT.
         SQL += " SELECT DATE_Format(reg.reg_start_time, '%Y/%m/%d') as reg_start_time,"
         Select Case msLang
             Case "tc"

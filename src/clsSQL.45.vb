@@ -173,7 +173,7 @@ Partial Public Class clsSQL
         SQL += "currentStk_herb_stk AS o_currentStk_herb_stk, "
         SQL += "herb_pres_unit_" & msLang & " AS o_herb_pres_unit  "
         SQL += "FROM herb AS h LEFT JOIN current_stock AS c ON h.herb_id = c.herb_id "
-        SQL += IIf(pbMode, "WHERE herb_status = false", "WHERE h.herb_id IN (" & psHerbID & ")")
+        SQL += If(pbMode, "WHERE herb_status = false", "WHERE h.herb_id IN ('" & String.Join("','", psHerbID.Split(","c).Select(Function(s) SqlText(s.Trim().Trim("'"c)))) & "')")
 
 
         Return SQL

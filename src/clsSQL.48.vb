@@ -21,7 +21,7 @@ Partial Public Class clsSQL
         SQL += " d.create_by, d.create_dt, d.update_by, d.update_dt "
         SQL += " FROM dispense d LEFT JOIN patient p ON d.pat_id = p.pat_id "
         SQL += " LEFT JOIN prescription pres on d.pres_id = pres.pres_id"
-        SQL += " WHERE d.dispense_id = '" & psDispId & "' AND d.dispense_no = '" & psDispNo & "'"
+        SQL += " WHERE d.dispense_id = '" & SqlText(psDispId) & "' AND d.dispense_no = '" & SqlText(psDispNo) & "'"
 
         Return SQL
 
@@ -142,10 +142,10 @@ Partial Public Class clsSQL
         SQL += " ON p.pat_id = r.pat_id "
         SQL += " LEFT JOIN reg_status rs "
         SQL += " ON rs.regStatus_id = r.regStatus_id "
-        SQL += " WHERE DATE(r.reg_start_time) = '" & psDate & "' "
+        SQL += " WHERE DATE(r.reg_start_time) = '" & SqlText(psDate) & "' "
 
         If psPatID.Trim.Length > 0 Then
-            SQL += " AND p.pat_id = '" & psPatID.Trim & "'"
+            SQL += " AND p.pat_id = '" & SqlText(psPatID.Trim) & "'"
         End If
 
         Return SQL
@@ -182,11 +182,11 @@ Partial Public Class clsSQL
                                     ByVal psRegID As String, ByVal psStaffName As String) As String
 
         SQL = "UPDATE registration SET "
-        SQL += " regStatus_id = '" & psStatus & "',"
+        SQL += " regStatus_id = '" & SqlText(psStatus) & "',"
         SQL += " reg_status = '" & psCancelled & "',"
         SQL += " update_dt= NOW(),"
         SQL += " update_by = '" & psStaffName & "_SelfDiag' "
-        SQL += " WHERE reg_id = '" & psRegID & "'"
+        SQL += " WHERE reg_id = '" & SqlText(psRegID) & "'"
 
         Return SQL
     End Function
@@ -319,14 +319,14 @@ Partial Public Class clsSQL
         If Not (String.IsNullOrEmpty(psConsultID)) Or Not (String.IsNullOrEmpty(psBatch)) Then
             SQL += " WHERE"
             If Not (String.IsNullOrEmpty(psConsultID)) Then
-                SQL += " c.consult_id = '" & psConsultID & "'"
+                SQL += " c.consult_id = '" & SqlText(psConsultID) & "'"
             End If
 
             If Not (String.IsNullOrEmpty(psBatch)) Then
                 If Not (String.IsNullOrEmpty(psConsultID)) Then
                     SQL += " AND"
                 End If
-                SQL += " dh.dispHist_batch_no = '" & psBatch & "'"
+                SQL += " dh.dispHist_batch_no = '" & SqlText(psBatch) & "'"
             End If
         Else
             SQL += " WHERE"

@@ -15,6 +15,7 @@ Partial Public Class clsSQL
             SQL &= "location_id = '" & Replace(sLocationID, "'", "''") & "', "
             SQL &= "update_by = '" & Replace(sStaff, "'", "''") & "', "
             SQL &= "update_dt = NOW() "
+            SQL &= "WHERE genSet_name LIKE '%set_%'"
         End With
         Return SQL
     End Function

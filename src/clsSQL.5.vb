@@ -23,7 +23,7 @@ Partial Public Class clsSQL
 
 
         If psPatBlood <> "" Then
-            SQL += "pat_blood = '" & psPatBlood & "', "
+            SQL += "pat_blood = '" & SqlText(psPatBlood) & "', "
         End If
 
         If type = 0 Then
@@ -38,10 +38,10 @@ Partial Public Class clsSQL
 
         End If
 
-        SQL &= " update_by='" & sStaffName & "', " & _
+        SQL &= " update_by='" & SqlText(sStaffName) & "', " & _
                "update_dt=NOW() " & sCount
 
-        SQL &= " WHERE (pat_id='" & sPatNo & "')"
+        SQL &= " WHERE (pat_id='" & SqlText(sPatNo) & "')"
 
         Return SQL
 
@@ -242,14 +242,14 @@ Partial Public Class clsSQL
         '-------------------------------ROLLBACK STATUS-----------------------------------
         If sCMPCode = "" Then
             SQL = "UPDATE `registration` SET "
-            SQL &= " `regStatus_id`=" & iStatusID & ", update_by = '" & sStaffName & "', update_dt = now() "
-            SQL &= " WHERE (`reg_id`='" & sRegNo & "')"
+            SQL &= " `regStatus_id`=" & iStatusID & ", update_by = '" & SqlText(sStaffName) & "', update_dt = now() "
+            SQL &= " WHERE (`reg_id`='" & SqlText(sRegNo) & "')"
         Else
             '-------------------------------UDPATE CMP, STATUS-----------------------------------
             SQL = "UPDATE `registration` SET "
-            SQL &= " `reg_cmp_name` = " & " '" & sStaffName & "', `reg_cmp_code` = '" & sCMPCode & "', "
-            SQL &= " `regStatus_id`=" & iStatusID & ", update_by = '" & sStaffName & "', update_dt = now() "
-            SQL &= " WHERE (`reg_id`='" & sRegNo & "')"
+            SQL &= " `reg_cmp_name_" & msLang & "` = " & " '" & SqlText(sStaffName) & "', `reg_cmp_code` = '" & SqlText(sCMPCode) & "', "
+            SQL &= " `regStatus_id`=" & iStatusID & ", update_by = '" & SqlText(sStaffName) & "', update_dt = now() "
+            SQL &= " WHERE (`reg_id`='" & SqlText(sRegNo) & "')"
 
         End If
 

@@ -180,15 +180,19 @@ Partial Public Class clsSQL
     ''' <remarks>11 Feb 2011</remarks>
     Public Function SavePresResson(ByVal psConsultNo As String, ByVal psStaffName As String, ByVal psCMPCode As String, ByVal pdvGetPresReason As DataView, ByVal psCreateBy As String, ByVal pdtCreateDt As Date) As String
         Dim sNewPresID As String = ""
+        SQL = ""
         If pdvGetPresReason.Count > 0 Then
             With pdvGetPresReason
                 If pdvGetPresReason.Item(0).Item("pres_id").ToString.IndexOf("TEMP-") > -1 Then
                     sNewPresID = psConsultNo & Replace(pdvGetPresReason.Item(0).Item("pres_id").ToString, "TEMP", "")
+                Else
+                    sNewPresID = pdvGetPresReason.Item(0).Item("pres_id").ToString
                 End If
+                SQL = "INSERT INTO `prescription_reason` (`pres_id`, `allergy_id` ,`pres_reason_item_a`, `pres_reason_item_b`,"
+                SQL += " `pres_reason`, `create_by`, `create_dt`, `update_by`, `update_dt`) "
+                SQL += " VALUES "
                 For i As Integer = 0 To pdvGetPresReason.Count - 1
-                    SQL = "INSERT INTO `prescription_reason` (`pres_id`, `allergy_id` ,`pres_reason_item_a`, `pres_reason_item_b`,"
-                    SQL += " `pres_reason`, `create_by`, `create_dt`, `update_by`, `update_dt`) "
-                    SQL += " VALUES "
+                    If i > 0 Then SQL += ","
                     SQL += " ('" & EscapeText(sNewPresID) & "', '" & EscapeText(.Item(i).Item("allergy_id").ToString) & "', "
                     SQL += " '" & EscapeText(.Item(i).Item("pres_reason_item_a").ToString) & "', '" & EscapeText(.Item(i).Item("pres_reason_item_b").ToString) & "', "
                     SQL += " '" & EscapeText(.Item(i).Item("pres_reason").ToString) & "', "

@@ -135,12 +135,12 @@ Public Function InsertGroup(ByVal iMaxGrpID As String, ByVal iGroupName_tc As St
 
     SQL += " `staffGrp_cmp`, `staffGrp_auth`, `staffGrp_status`,"
     SQL += " `create_by`, `create_dt`, `update_by`, `update_dt`)"
-    SQL += " VALUES ('" & iMaxGrpID & "', '" & iGroupName_tc & "', '" & iGroupName_sc & "', '"
+    SQL += " VALUES ('" & SqlText(iMaxGrpID) & "', '" & SqlText(iGroupName_tc) & "', '" & SqlText(iGroupName_sc) & "', '"
     If miGuard = 0 Then
-        SQL += iGroupName_en & "', '"
+        SQL += SqlText(iGroupName_en) & "', '"
     End If
-    SQL += IIf(chkCMP, -1, 0) & "', '" & sAcuth & "', " & IIf(bNoUse, 0, 1) & ", "
-    SQL += " '" & sStaffName & "', NOW(), '" & sStaffName & "', NOW())"
+    SQL += IIf(chkCMP, -1, 0) & "', '" & SqlText(sAcuth) & "', " & IIf(bNoUse, 0, 1) & ", "
+    SQL += " '" & SqlText(sStaffName) & "', NOW(), '" & SqlText(sStaffName) & "', NOW())"
     Return SQL
 
 End Function
@@ -150,15 +150,15 @@ Public Function UpdateGroup(ByVal iGrpID As String, ByVal iGroupName_tc As Strin
                             ByVal sStaffName As String, ByVal bNoUse As Boolean, ByVal sCreateBy As String, _
                             ByVal dtCreate As String) As String
     SQL = "UPDATE `staff_group` SET "
-    SQL += " `staffGrp_name_tc` = '" & iGroupName_tc & "', `staffGrp_name_sc` = '" & iGroupName_sc & "',"
+    SQL += " `staffGrp_name_tc` = '" & SqlText(iGroupName_tc) & "', `staffGrp_name_sc` = '" & SqlText(iGroupName_sc) & "',"
 
     If miGuard = 0 Then
-        SQL += " `staffGrp_name_en` = '" & iGroupName_en & "',"
+        SQL += " `staffGrp_name_en` = '" & SqlText(iGroupName_en) & "',"
     End If
 
-    SQL += " `staffGrp_auth` = '" & sAcuth & "', staffGrp_cmp = '" & IIf(chkCMP, -1, 0) & "', staffGrp_status =  " & IIf(bNoUse, 0, 1) & ", "
-    SQL += " `create_by` = '" & sCreateBy & "', `create_dt` = '" & Format(CDate(dtCreate), "yyyy/MM/dd HH:mm:ss") & "', `update_by` = '" & sStaffName & "', `update_dt` = NOW() "
-    SQL += " WHERE (`staffGrp_id` = '" & iGrpID & "')"
+    SQL += " `staffGrp_auth` = '" & SqlText(sAcuth) & "', staffGrp_cmp = '" & IIf(chkCMP, -1, 0) & "', staffGrp_status =  " & IIf(bNoUse, 0, 1) & ", "
+    SQL += " `create_by` = '" & SqlText(sCreateBy) & "', `create_dt` = '" & Format(CDate(dtCreate), "yyyy/MM/dd HH:mm:ss") & "', `update_by` = '" & SqlText(sStaffName) & "', `update_dt` = NOW() "
+    SQL += " WHERE (`staffGrp_id` = '" & SqlText(iGrpID) & "')"
     Return SQL
 
 End Function
@@ -211,11 +211,11 @@ Public Function InsertStaff(ByVal psStaffID As String, ByVal iGrpID As String, B
     SQL += " `staff_status`,"
     SQL += " `create_by`, `create_dt`, `update_by`, `update_dt`)"
     SQL += " VALUES"
-    SQL += " ('" & psStaffID & "', '" & iGrpID & "',"
-    SQL += " '" & sLoginName & "', '" & sLoginPW & "', '" & sStaffName & "',"
-    SQL += " '" & sCMPCode & "', '" & sQuestion & "', '" & sAnswer & "',"
+    SQL += " ('" & SqlText(psStaffID) & "', '" & SqlText(iGrpID) & "',"
+    SQL += " '" & SqlText(sLoginName) & "', '" & SqlText(sLoginPW) & "', '" & SqlText(sStaffName) & "',"
+    SQL += " '" & SqlText(sCMPCode) & "', '" & SqlText(sQuestion) & "', '" & SqlText(sAnswer) & "',"
     SQL += " " & IIf(bNoUse, 0, 1) & ","
-    SQL += " '" & sCreateBy & "', NOW() , '" & sCreateBy & "', NOW())"
+    SQL += " '" & SqlText(sCreateBy) & "', NOW() , '" & SqlText(sCreateBy) & "', NOW())"
     Return SQL
 
 End Function
@@ -224,11 +224,11 @@ Public Function UpdateStaff(ByVal sStaffID As String, ByVal iGrpID As String, By
                             ByVal sStaffName As String, ByVal sCMPCode As String, ByVal sQuestion As String, ByVal sAnswer As String, _
                             ByVal bNoUse As Boolean, ByVal sCreateBy As String, dtCreateDate As Date, ByVal sUpdateBy As String) As String
     SQL = "UPDATE `staff` SET"
-    SQL += " `staffGrp_id` = '" & iGrpID & "', `staff_login_name` = '" & sLoginName & "',"
-    SQL += " `staff_login_pw` = '" & sLoginPW & "', `staff_name_tc` = '" & sStaffName & "', `staff_cmp_code` = '" & sCMPCode & "',"
-    SQL += " `staff_quest` = '" & sQuestion & "', `staff_answer` = '" & sAnswer & "', `staff_status` = " & IIf(bNoUse, 0, 1) & ","
-    SQL += " `create_by` = '" & sCreateBy & "', `create_dt` = '" & Format(dtCreateDate, "yyyy/MM/dd HH:mm:ss") & "', `update_by` = '" & sUpdateBy & "', `update_dt` = NOW()"
-    SQL += " WHERE (`staff_id` = '" & sStaffID & "')"
+    SQL += " `staffGrp_id` = '" & SqlText(iGrpID) & "', `staff_login_name` = '" & SqlText(sLoginName) & "',"
+    SQL += " `staff_login_pw` = '" & SqlText(sLoginPW) & "', `staff_name_tc` = '" & SqlText(sStaffName) & "', `staff_cmp_code` = '" & SqlText(sCMPCode) & "',"
+    SQL += " `staff_quest` = '" & SqlText(sQuestion) & "', `staff_answer` = '" & SqlText(sAnswer) & "', `staff_status` = " & IIf(bNoUse, 0, 1) & ","
+    SQL += " `create_by` = '" & SqlText(sCreateBy) & "', `create_dt` = '" & Format(dtCreateDate, "yyyy/MM/dd HH:mm:ss") & "', `update_by` = '" & SqlText(sUpdateBy) & "', `update_dt` = NOW()"
+    SQL += " WHERE (`staff_id` = '" & SqlText(sStaffID) & "')"
 
     Return SQL
 
@@ -305,18 +305,18 @@ Public Function insertStaffGroup(ByVal psStaffGrpID As String, _
     SQL += "staffGrp_cmp, staffGrp_status, "
     SQL += "location_id, create_by, create_dt, update_by, update_dt) VALUES ("
 
-    SQL += "'" & psStaffGrpID & "', "
-    SQL += "'" & psStaffGrp_tc & "', "
-    SQL += "'" & psStaffGrp_sc & "', "
+    SQL += "'" & SqlText(psStaffGrpID) & "', "
+    SQL += "'" & SqlText(psStaffGrp_tc) & "', "
+    SQL += "'" & SqlText(psStaffGrp_sc) & "', "
     If miGuard = 0 Then
-        SQL += "'" & psStaffGrp_en & "', "
+        SQL += "'" & SqlText(psStaffGrp_en) & "', "
     End If
     SQL += pbStaffGrpCMP & ", "
     SQL += pbStaffGrpStatus & ", "
     SQL += "'" & sLocationID & "', "
-    SQL += "'" & psStaff & "', "
+    SQL += "'" & SqlText(psStaff) & "', "
     SQL += "NOW(), "
-    SQL += "'" & psStaff & "', "
+    SQL += "'" & SqlText(psStaff) & "', "
     SQL += "NOW() "
 
     SQL += ")"
@@ -332,17 +332,17 @@ Public Function updateStaffGroup(ByVal psStaffGrpID As String, _
                                  ByVal pbStaffGrpStatus As Boolean, _
                                  ByVal psStaff As String) As String
     SQL = "UPDATE staff_group SET "
-    SQL += "staffGrp_name_tc = '" & psStaffGrp_tc & "', "
-    SQL += "staffGrp_name_sc = '" & psStaffGrp_sc & "', "
+    SQL += "staffGrp_name_tc = '" & SqlText(psStaffGrp_tc) & "', "
+    SQL += "staffGrp_name_sc = '" & SqlText(psStaffGrp_sc) & "', "
     If miGuard = 0 Then
-        SQL += "staffGrp_name_en = '" & psStaffGrp_en & "', "
+        SQL += "staffGrp_name_en = '" & SqlText(psStaffGrp_en) & "', "
     End If
     SQL += "staffGrp_cmp = " & IIf(pbStaffGrpCMP = False, 0, 1) & ", "
     SQL += "staffGrp_status = " & pbStaffGrpStatus & ", "
-    SQL += "update_by = '" & psStaff & "', "
+    SQL += "update_by = '" & SqlText(psStaff) & "', "
     SQL += "update_dt = NOW() "
 
-    SQL += "WHERE staffGrp_id = '" & psStaffGrpID & "'"
+    SQL += "WHERE staffGrp_id = '" & SqlText(psStaffGrpID) & "'"
 
     Return SQL
 End Function

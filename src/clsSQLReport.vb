@@ -87,7 +87,7 @@ Partial Public Class clsSQL
             SQL &= " AND pay.pay_void_status = 0"
         End If
 
-        If psPayMethod <> "全部" And psPayMethod <> "All" Then
+        If psPayMethod <> "全部" And psPayMethod <> "All" And psPayMethod <> "" Then
             SQL &= " AND pay.pay_method_" & msLang & " = '" & psPayMethod & "'"
         End If
 
@@ -179,7 +179,7 @@ Partial Public Class clsSQL
             SQL &= " AND pay.pay_void_status = 0"
         End If
 
-        If psPayMethod <> "全部" And psPayMethod <> "All" Then
+        If psPayMethod <> "全部" And psPayMethod <> "All" And psPayMethod <> "" Then
             SQL &= " AND pay.pay_method_" & msLang & " = '" & psPayMethod & "'"
         End If
 
@@ -271,7 +271,7 @@ Partial Public Class clsSQL
             SQL &= " AND pay.pay_void_status = 0"
         End If
 
-        If psPayMethod <> "全部" And psPayMethod <> "All" Then
+        If psPayMethod <> "全部" And psPayMethod <> "All" And psPayMethod <> "" Then
             SQL &= " AND pay.pay_method_" & msLang & " = '" & psPayMethod & "'"
         End If
         SQL &= " GROUP BY pay.pat_id, reg.reg_id, pd.pay_id"
@@ -358,7 +358,7 @@ Partial Public Class clsSQL
             SQL &= " AND pay.pay_void_status = 0"
         End If
 
-        If psPayMethod <> "全部" And psPayMethod <> "All" Then
+        If psPayMethod <> "全部" And psPayMethod <> "All" And psPayMethod <> "" Then
             SQL &= " AND pay.pay_method_" & msLang & " = '" & psPayMethod & "'"
         End If
 
@@ -468,7 +468,7 @@ Partial Public Class clsSQL
             SQL &= " AND pay.pay_void_status = 0"
         End If
 
-        If psPayMethod <> "全部" And psPayMethod <> "All" Then
+        If psPayMethod <> "全部" And psPayMethod <> "All" And psPayMethod <> "" Then
             SQL &= " AND pay.pay_method_" & msLang & " = '" & psPayMethod & "'"
         End If
 
@@ -506,7 +506,7 @@ Partial Public Class clsSQL
             SQL &= " AND reg.staff_id = '" & psCMPCode & "'"
         End If
 
-        If psPayMethod <> "全部" And psPayMethod <> "All" Then
+        If psPayMethod <> "全部" And psPayMethod <> "All" And psPayMethod <> "" Then
             SQL &= " AND pay.pay_method_" & msLang & " = '" & psPayMethod & "'"
         End If
         SQL &= "		)"
@@ -522,7 +522,7 @@ Partial Public Class clsSQL
             SQL &= " AND pay.pay_void_status = 0"
         End If
 
-        If psPayMethod <> "全部" And psPayMethod <> "All" Then
+        If psPayMethod <> "全部" And psPayMethod <> "All" And psPayMethod <> "" Then
             SQL &= " AND pay.pay_method_" & msLang & " = '" & psPayMethod & "'"
         End If
         SQL &= " AND pay.pay_status in (1,2,3) "

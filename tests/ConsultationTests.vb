@@ -45,8 +45,8 @@ Public Class ConsultationTests
         Dim cAccess As clsSQL = NewSQL(0)
         Dim sItems As String = cAccess.frmConcultation_RefreshItemDetail(2, 0, "2-0001", False)
         Assert.Contains(" mid(h.herb_brand_tc,1,1) as herb_brand , ", sItems)
-        Assert.Contains(" iif(h.herb_combo = 1, '複', '單') as herb_combo , ", sItems)
-        Assert.EndsWith(" ORDER BY iif(h.herb_combo = 1, 2, 1) desc, herb_name_tc, herb_stk_no ", sItems)
+        Assert.Contains(" iif(h.herb_combo = -1, '複', '單') as herb_combo , ", sItems)
+        Assert.EndsWith(" ORDER BY iif(h.herb_combo = -1, 2, 1) desc, herb_name_tc, herb_stk_no ", sItems)
 
         Dim dvDetail As DataView = View("pres_id, herb_id, presDtl_name_tc, presDtl_name_sc, presDtl_name_en_lt, presDtl_name_en_py, presDtl_brand_tc, presDtl_brand_sc, presDtl_brand_en, presDtl_combo, presDtl_qty, presDtl_unit_tc, presDtl_unit_sc, presDtl_unit_en, presDtl_ratio, presDtl_weight, presDtl_disp_cost, presDtl_exp_day_cost, presDtl_remark, presDtl_order, presDtl_dispense, allergy_id",
                                         {"C-01-1", "H-1", "黃芪", "黄芪", "Astragali", "Huangqi", "甲", "甲", "A", "複", "9", "克", "克", "g", "1", "9", "0.5", "0", "", 1, True, DBNull.Value})
@@ -57,8 +57,8 @@ Public Class ConsultationTests
 
         Dim sRedispense As String = NewSQL(1).frmConsultation_InsertDiagnosis("C-02", "P-01", "R-02", "2-0001", "李醫師", "M001", New DataView(New DataTable()),
                                                                               #2026-12-01 09:30#, "amy", #2026-12-01 09:40#, "k3y", "照前方", "2-0005")
-        Assert.StartsWith("INSERT INTO consultation  (consult_id, reg_id, pat_id, staff_id, consult_dt,  consult_cmp_name, consult_cmp_code,  consult_dispense_staff,", sRedispense)
-        Assert.Contains("('C-02', 'R-02', 'P-01','2-0005', '2026/12/01 09:30:00' ,  '李醫師', 'M001','照前方', ", sRedispense)
+        Assert.StartsWith("INSERT INTO consultation  (consult_id, reg_id, pat_id, staff_id, consult_dt,  consult_cmp_name, consult_cmp_code,  consult_diagnosis,", sRedispense)
+        Assert.Contains("('C-02', 'R-02', 'P-01','2-0005', '2026/12/01 09:30:00' ,  '李醫師', 'M001',AES_ENCRYPT('照前方','k3y'), ", sRedispense)
     End Sub
 
     <Theory>
