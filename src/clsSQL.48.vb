@@ -185,7 +185,7 @@ Partial Public Class clsSQL
         SQL += " regStatus_id = '" & SqlText(psStatus) & "',"
         SQL += " reg_status = '" & psCancelled & "',"
         SQL += " update_dt= NOW(),"
-        SQL += " update_by = '" & psStaffName & "_SelfDiag' "
+        SQL += " update_by = '" & SqlText(psStaffName) & "_SelfDiag' "
         SQL += " WHERE reg_id = '" & SqlText(psRegID) & "'"
 
         Return SQL

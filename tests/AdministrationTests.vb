@@ -43,4 +43,16 @@ Public Class AdministrationTests
                      NewSQL(1, "en").updateLocation(Row("location_name", "Central", "status", "Activated", "location_id", "2")))
     End Sub
 
+    <Fact>
+    Public Sub AdministrationTextIsEscaped()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Assert.StartsWith("UPDATE location SET location_name = 'King''s', ", cSQL.updateLocation(Row("location_name", "King's", "status", "啟用", "location_id", "2")))
+        Dim drLab As DataRow = Row("labResult_id", "L1", "patient_id", "P-01", "patLabResult_type_tc", "血", "patLabResult_type_sc", "血", "patLabResult_type_en", "Blood",
+                                   "patLabResult_name_tc", "血糖", "patLabResult_name_sc", "血糖", "patLabResult_name_en", "Crohn's", "patLabResult_val", "5.6", "patLabResult_result", "it's", "patLabResult_id", "3")
+        Assert.Contains("'Crohn''s', '5.6', 'it''s', ", cSQL.insertPatLabResult(drLab, "R-01", "C-01", "G1", "amy"))
+        Assert.Contains("patLabResult_result = 'it''s', ", cSQL.updatePatLabResult(drLab, "G1", "amy"))
+        Assert.Equal("UPDATE general_setting SET  genSet_val = 'it''s',update_by =  'D''Arcy',update_dt = NOW()  WHERE genSet_name = 'remark'", cSQL.updateGenSet("remark", "it's", "D'Arcy"))
+        Assert.Contains(" VALUES  ('remark', 'it''s', 'amy', NOW())", cSQL.InsertGenSet("remark", "it's", "amy"))
+    End Sub
+
 End Class

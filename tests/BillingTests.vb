@@ -69,4 +69,24 @@ Public Class BillingTests
         Assert.Contains(sConcat, cSQL.GetTaxDtl("R-01"))
     End Sub
 
+    <Fact>
+    Public Sub BillingTextIsEscaped()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Dim dvPayment As DataView = View("pay_staff_name_tc, pay_staff_name_sc, pay_staff_name_en, pay_remark, pay_status", {"", "", "", "", ""})
+        Dim sPayment As String = cSQL.InsertPaymentList_Full("PAY-1", "P-01", "R-01", "2-0001", "O'Neil", "O'Neil", "O'Neil", "M001", dvPayment, "a'my", #2026-12-01 10:00#, 0,
+                                                             "Elder's", "Elder's", "Elder's", False, pSaveinPayment:=True)
+        Assert.Contains("'2-0001', 'O''Neil', 'O''Neil', 'O''Neil', 'Elder''s', 'Elder''s', 'Elder''s', ", sPayment)
+        Assert.EndsWith(" 'a''my','2026/12/01 10:00:00','O''Neil', NOW())", sPayment)
+        Assert.Equal("update payment set pay_remark='it''s' where pay_id='PAY''1'", CStr(cSQL.UpdatePaymentColValue("PAY'1", "pay_remark", "it's")))
+
+        Dim dvDetail As DataView = View("payDtl_id, payDtl_order, payDtl_type, payDtl_class, payGrp_id, payItem_id, patpack_id, payDtl_name_tc, payDtl_name_sc, payDtl_name_en, payDtl_amt, patpack_used, payDtl_formula, payDtl_val, payDtl_subtotal, payDtl_prepaid_amt, payDtl_staff_tc, payDtl_staff_sc, payDtl_staff_en, payDtl_prepaid",
+                                        {"D1", 1, "診金", "PAYMENT", "G1", "I1", "", "診金", "诊金", "Consult", 100, "", "+", 0.0, 100, 0, "陳", "陈", "Chan", 0})
+        Assert.EndsWith(" 'a''my','2026/12/01 10:00:00','O''Neil', NOW())", CStr(cSQL.InsertPaymentDtl("PAY-1", "P-01", "R-01", "O'Neil", "M001", dvDetail, "a'my", #2026-12-01 10:00#, 0, False)))
+        Dim drPack As DataRow = Row("pat_id", "P-01", "pay_id", "PAY-1", "patpack_id", "K1", "payDtl_id", "D3", "patpack_pack_name_tc", "", "patpack_pack_name_sc", "", "patpack_pack_name_en", "",
+                                    "patpack_packDtl_name_tc", "", "patpack_packDtl_name_sc", "", "patpack_packDtl_name_en", "", "patpack_packDtl_amt", 150, "patpack_total", 10, "patpack_used", 0, "patpack_expiry_dt", #2027-06-30#)
+        Assert.EndsWith(" 'a''my','2026/12/01 10:00:00','O''Neil', NOW())", CStr(cSQL.InsertPatientPack("PAY-1", "P-01", "R-01", "O'Neil", "M001", drPack, "a'my", #2026-12-01 10:00#)))
+        drPack.AcceptChanges()
+        Assert.Contains(" update_by = 'O''Neil',", CStr(cSQL.UpdatePatientPack("PAY-1", "P-01", "R-01", "O'Neil", "M001", drPack, "amy", #2026-12-01 10:00#)))
+    End Sub
+
 End Class

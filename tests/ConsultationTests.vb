@@ -111,4 +111,30 @@ Public Class ConsultationTests
         Assert.Contains("if(convert(AES_DECRYPT(p.pat_name_en, 'k3y'), char) = '', convert(AES_DECRYPT(p.pat_name_tc, 'k3y'), char), convert(AES_DECRYPT(p.pat_name_en, 'k3y'), char) ) as pat_eng_name", sSQL)
     End Sub
 
+    <Fact>
+    Public Sub PrescriptionReasonsAreAllSavedUnderTheirPrescription()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Dim dvReason As DataView = View("pres_id, allergy_id, pres_reason_item_a, pres_reason_item_b, pres_reason",
+                                        {"TEMP-2", "AL-1", "a1", "b1", "r1"}, {"TEMP-2", "AL-2", "a2", "b2", "r2"})
+        Dim sReason As String = cSQL.SavePresResson("C-01", "陳", "M001", dvReason, "amy", #2026-12-01 09:40#)
+        Assert.Contains(" VALUES  ('C-01-2', 'AL-1',  'a1', 'b1',  'r1',  'amy','2026/12/01 09:40:00','陳',NOW()), ('C-01-2', 'AL-2',  'a2', 'b2',  'r2', ", sReason)
+        dvReason(0)("pres_id") = "C-00-1"
+        Assert.Contains(" VALUES  ('C-00-1', 'AL-1', ", cSQL.SavePresResson("C-01", "陳", "M001", dvReason, "amy", #2026-12-01 09:40#))
+        Assert.Equal("", cSQL.SavePresResson("C-01", "陳", "M001", New DataView(dvReason.Table.Clone()), "amy", #2026-12-01 09:40#))
+    End Sub
+
+    <Fact>
+    Public Sub ConsultationStatusWordsAndTextRules()
+        Assert.Contains(" `reg_cmp_name_sc` =  '陈', `reg_cmp_code` = 'M001', ", NewSQL(1, "sc").frmConsultation_RollBackStatus("R-1", 4, "陈", "M001"))
+        Dim cSQL As clsSQL = NewSQL(1)
+        Assert.Contains(" PERIOD_DIFF(DATE_FORMAT(cmpWord_expired_dt,'%Y%m'),DATE_FORMAT(now(),'%Y%m')) as cmpWord_diff ", cSQL.RefreshCommonWord("2-0001"))
+        Assert.Contains(" ('2-0001', NOW(),  'diag', 'it''s', ", cSQL.UpdateCommonWords("INSERT", "2-0001", "", "diag", "it's", 0))
+        Assert.EndsWith("`cmpWord_type`= 'diag' AND `cmpWord_content`= 'it''s' AND`staff_id`='2-0001'", cSQL.UpdateCommonWords("UPDATE", "2-0001", "", "diag", "it's", 3))
+        Assert.Contains("WHERE acupMethod_chi_name = 'O''s' ", cSQL.RefreshAcupMethod("O's"))
+        Assert.Contains("WHERE acupPos_chi_name = 'O''s' ", cSQL.RefreshAcupPosition("O's"))
+        Dim sPatient As String = cSQL.frmConsultation_UpdatePatient(True, False, False, 0, "", "P'1", "D'Arcy")
+        Assert.Contains(" update_by='D''Arcy', ", sPatient)
+        Assert.EndsWith(" WHERE (pat_id='P''1')", sPatient)
+    End Sub
+
 End Class

@@ -80,4 +80,47 @@ Public Class DispensingTests
         Assert.EndsWith(" WHERE pd.pres_id like 'C-01%'  AND pd.herb_id=h.herb_id and pd.herb_id=cs.herb_id  AND cs.location_id = 4", sSQL)
     End Sub
 
+    <Fact>
+    Public Sub DispensedDetailKeepsBarcodeAndExpiryWithoutBatch()
+        Dim drvDetail As DataRowView = View("dispense_id, dispense_no, herb_id, dispenseDtl_dispense_qty, dispenseDtl_barcode, dispenseDtl_batch_no, dispenseDtl_expiry_dt, dispenseDtl_status",
+                                            {"D1", 1, "H-1", 3, "BC'1", DBNull.Value, #2027-12-31#, "已調配"})(0)
+        Dim sSQL As String = NewSQL(1).dispense_updateHerbDB(drvDetail, "amy")
+        Assert.Contains(" dispenseDtl_barcode = 'BC''1',  dispenseDtl_batch_no = null,  dispenseDtl_expiry_dt = '2027/12/31' , ", sSQL)
+    End Sub
+
+    <Fact>
+    Public Sub DispensingTextIsEscaped()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Assert.EndsWith("WHERE herb_barcode = 'A''1' or herb_id = 'A''1'", cSQL.dispense_readHerb("A'1", True))
+        Assert.Contains("dispense_void_reason = 'patient''s', ", cSQL.dispense_voidDispList("R-01", "陳", "陈", "Chan", 7, "patient's"))
+        Assert.EndsWith("WHERE d.dispense_id = 'D''1' AND d.dispense_no = '1'", cSQL.fetchDispInfo("D'1", "1"))
+        Assert.Contains(" dh.dispHist_batch_no = 'B''1'", cSQL.fetchBatchHist("", "B'1", "lt"))
+
+        Dim dtBarcode As New DataTable()
+        dtBarcode.Columns.Add("dynBar_name")
+        dtBarcode.Columns.Add("dynBar_val", GetType(Object))
+        For Each oRow As Object() In {New Object() {"batch_no", 0}, New Object() {"expiry_date", 1}, New Object() {"expiry_date_format", "yyyyMMdd"}, New Object() {"weight", 2},
+                                      New Object() {"ratio", 3}, New Object() {"bottle_id", 4}, New Object() {"country", 5}, New Object() {"version", 6}}
+            dtBarcode.Rows.Add(oRow)
+        Next
+        Dim alFields As New ArrayList From {"B'1", "20271231", "5", "1", "BT'1", "H'K", "V'1"}
+        Assert.Contains(" 'BAR''CODE', 'H-1', 'B''1', '20271231', '5', '1', 'BT''1', 'H''K', 'V''1', NOW(), ",
+                        cSQL.dispense_insertDipsHist("P-01", "R-01", "D1", "1", "H-1", "BAR'CODE", alFields, "amy", dtBarcode))
+    End Sub
+
+    <Fact>
+    Public Sub RedispenseNeedsTimeAndUsesLeft()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Dim sBoth As String = " AND (pres_redispense_expiry_date >= NOW() AND IF(pres_redispense_times IS NULL,0,pres_redispense_times) < pres_redispense_total_times)"
+        Assert.EndsWith(sBoth, CStr(cSQL.redispense_getRedispList("P-01")))
+        Assert.EndsWith(sBoth, CStr(cSQL.redispense_getRedispDtl("P-01")))
+    End Sub
+
+    <Fact>
+    Public Sub DispensingForAccessSortsCombosAndTakesTheChosenDay()
+        Dim cAccess As clsSQL = NewSQL(0)
+        Assert.Contains(" ORDER BY iif(h.herb_combo = -1, 2, 1) desc, ", cAccess.redispense_refreshItemDetail(2, 0, "2-0001"))
+        Assert.Contains(" AND Format(r.reg_start_time, 'yyyy/MM/dd') = '2026/11/30' ", cAccess.fetchDispList(False, #2026-11-30#))
+    End Sub
+
 End Class

@@ -59,4 +59,28 @@ Public Class HerbStockTests
         Assert.Contains("h.herb_id AS o_herb_id, herb_name_en_py AS o_herb_chi_name, currentStk_herb_stk", sEnglish)
     End Sub
 
+    <Fact>
+    Public Sub HerbTextAndIdListAreEscaped()
+        Dim drHerb As DataRow = NamedRow("herb_id, herb_name_tc, herb_name_sc, herb_name_en_lt, herb_name_en_py, herb_pinyin, herb_stk_no, herb_type, herb_brand_tc, herb_brand_sc, herb_brand_en, herb_barcode, func_id, herb_combo, herb_ratio, herb_remark, herb_pres_unit_tc, herb_pres_unit_sc, herb_pres_unit_en, herb_stk_unit_tc, herb_stk_unit_sc, herb_stk_unit_en, herb_weight, herb_def_val, herb_safe_val, herb_min_stk, herb_max_stk, herb_cost, herb_disp_cost, herb_exp, herb_exp_day_cost, herb_exp_max_unit, herb_exp_unit_cost, herb_tax_excluded, herb_status, herb_regcode")
+        drHerb("herb_stk_no") = "S'1"
+        drHerb("herb_barcode") = "B'1"
+        drHerb("herb_regcode") = "R'1"
+        Dim sInsert As String = NewSQL(1).insertHerb(drHerb, "amy")
+        Assert.Contains("'S''1', herb_type, ", sInsert)
+        Assert.Contains("'B''1', 'func_id', ", sInsert)
+        Assert.Contains("'R''1', 'amy', ", sInsert)
+        Assert.EndsWith("WHERE h.herb_id IN ('H-1','H''2')", NewSQL(1).fetchHerbRecovery("'H-1',H'2", False, "lt"))
+    End Sub
+
+    <Fact>
+    Public Sub UsageHistorySumsEachTypeOverItsOwnMonths()
+        Dim dtSetting As DataTable = View("genSet_name, genSet_val", {"inv_autocal_granule_month", "14"}, {"inv_autocal_herbal_month", "3"}).Table
+        Dim sUsage As String = NewSQL(1).fetchUsageHistory(dtSetting)
+        Dim sLast As String = Now.AddMonths(-1).ToString("yyyyMM")
+        Assert.Contains(" AND herb_type = 1  AND DATE_FORMAT(reg_start_time, '%Y%m') BETWEEN '" & Now.AddMonths(-14).ToString("yyyyMM") & "' AND '" & sLast & "'  GROUP BY ", sUsage)
+        Assert.Contains(" UNION SELECT h.herb_id, ", sUsage)
+        Assert.Contains(" AND herb_type = 0  AND DATE_FORMAT(reg_start_time, '%Y%m') BETWEEN '" & Now.AddMonths(-3).ToString("yyyyMM") & "' AND '" & sLast & "'  GROUP BY ", sUsage)
+        Assert.DoesNotContain("IF(pd.presDtl_unit_tc", sUsage)
+    End Sub
+
 End Class

@@ -48,6 +48,9 @@ Public Class IncomeReportTests
         Assert.DoesNotContain("'14:30'", sOneSchedule)
         Assert.Contains(" and p.pay_void_status = false", sOneSchedule)
         Assert.Throws(Of FormatException)(Function() cSQL.fetch_dailyIncomeOverview("2026/12/01", True, 0, "3 or 1=1"))
+        Dim sAllSchedules As String = cSQL.fetch_dailyIncomeOverview("2026/12/01", False, 1, "0")
+        Assert.Equal(13, Regex.Matches(sAllSchedules, "LEFT JOIN schedule s").Count)
+        Assert.Equal(13, Regex.Matches(sAllSchedules, "\.location_id = s\.location_id and s\.schedule_id = \(SELECT max\(schedule_id\) FROM schedule WHERE location_id = s\.location_id and ").Count)
     End Sub
 
     <Fact>
@@ -63,6 +66,9 @@ Public Class IncomeReportTests
             Assert.DoesNotContain("pay_method_tc =", cSQL.report_fetchDialyIncomeDetailDataCrossTab("", "0", True, "2026/12/01", "k3y", sAll))
         Next
         Assert.Equal(7, Regex.Matches(cSQL.report_fetchDialyIncomeDetailDataCrossTab("", "0", True, "2026/12/01", "k3y", "現金"), "pay.pay_method_tc = '現金'").Count)
+        Assert.DoesNotContain("pay_method_tc =", cSQL.report_fetchDialyIncomeDetailDataCrossTab("", "0", True, "2026/12/01", "k3y"))
+        Assert.DoesNotContain("pay_method_tc =", cSQL.report_fetchDialyIncomeDetailData("", "2026/12/01", "0"))
+        Assert.DoesNotContain("pay_method_tc =", cSQL.report_fetchDailyPaymentMethodSummary("", "0", True, "2026/12/01", "k3y"))
     End Sub
 
     <Fact>
@@ -96,6 +102,15 @@ Public Class IncomeReportTests
         Assert.DoesNotContain("pay_void_status = 0", sSQL)
         Assert.Contains(" sum(if(pay.pay_void_status = 1, 0, pd.payDtl_prepaid_amt + pd.payDtl_subTotal)) as payDtl_subTotal, pd.location_id FROM", sSQL)
         Assert.Contains("'2026/03'", sSQL)
+    End Sub
+
+    <Fact>
+    Public Sub MonthlyReportsCountTaxOnceAndSuitAccess()
+        Dim sCrossTab As String = NewSQL(1, "en").report_fetchMonthlyIncomeOverviewlDataCrossTab("", "0", False, "2026", "12")
+        Assert.Contains(" AND pd.payDtl_class <> 'VOUCHER' AND pd.payDtl_class <> 'TAX' AND DATE_Format(reg.reg_start_time, '%Y/%m') = '2026/12' GROUP BY DATE_Format(reg.reg_start_time, '%Y/%m/%d'), pd.payDtl_name_en UNION ", sCrossTab)
+        Dim sAccess As String = NewSQL(0).report_fetchMonthlyIncomeOverviewlData("", "2026", "12", "0")
+        Assert.Contains(" SELECT r.reg_start_time, FORMAT(r.reg_start_time, 'yyyy/MM/dd') AS short_dt,", sAccess)
+        Assert.DoesNotContain("DATE_FORMAT", sAccess)
     End Sub
 
 End Class

@@ -62,4 +62,34 @@ Public Class PatientTests
         Assert.EndsWith("WHERE pat_id = 'P-0001' and  patContact_pat_id = 'P-0002'", sSQL)
     End Sub
 
+    <Fact>
+    Public Sub PatientTextIsEscaped()
+        Dim cAccess As clsSQL = NewSQL(0)
+        Dim sInsert As String = cAccess.patinfo_insertPatient("P-1", "O'Neil", "O'NEIL", "O'Neil", "O'NEIL", "o'n@x", "M", "NULL", "A1", "A1", "A1", "3", "9'1", "", "King's Rd", "it's", "D'Arcy")
+        Assert.Contains("('P-1',  'O''Neil',  'O''NEIL',  'O''Neil',  'O''NEIL',  'o''n@x',  'M', ", sInsert)
+        Assert.Contains(" '9''1',  '',  'King''s Rd',  'it''s',  1, ", sInsert)
+        Assert.Contains(" 'D''Arcy',  NOW(), ", sInsert)
+        Dim sUpdate As String = cAccess.patInfo_updatePatient("P-1", "O'Neil", "", "", "", "", "M", "NULL", "", "", "", "3", "", "", "King's Rd", "", "D'Arcy")
+        Assert.Contains("pat_chi_name = 'O''Neil', ", sUpdate)
+        Assert.Contains("pat_addr = 'King''s Rd', ", sUpdate)
+        Assert.Contains("update_by = 'D''Arcy', ", sUpdate)
+
+        Dim cSQL As clsSQL = NewSQL(1)
+        Assert.Contains(" 'o''n@x',  'M''', ", cSQL.patinfo_insertPatient("P-1", "", "", "", "", "o'n@x", "M'", "NULL", "N/A", "", "", "3", "", "", "", "", "amy", "k3y"))
+        Assert.Contains("pat_email = 'o''n@x', pat_sex = 'M''', ", cSQL.patInfo_updatePatient("P-1", "", "", "", "", "o'n@x", "M'", "NULL", "N/A", "", "", "3", "", "", "", "", "amy", "k3y"))
+        Assert.Contains("'King''s Court', 'D''Arcy', ", cSQL.patInfo_insertEstate(View("addrEstate_id, addrArea_id, addrEstate_order, addrEstate_content", {1, 2, 3, "King's Court"}), "D'Arcy"))
+        Assert.Contains("'King''s Tower', 'amy', ", cSQL.patInfo_insertBuilding(View("addrBuilding_id, addrEstate_id, addrBuilding_order, addrBuilding_content", {1, 2, 3, "King's Tower"}), "amy"))
+        Assert.EndsWith("WHERE pat_id = 'P''1' and patAllergy_herb = 'O''s'", cSQL.getPatAllergy("P'1", "O's"))
+        Assert.Contains("WHERE p.pat_id = 'P''1' ", cSQL.patInfo_getPatID("P'1", "k3y"))
+        Assert.Contains("WHERE pat_hkid = AES_ENCRYPT('A''1', 'k3y') and pat_id <> 'P''1' ", cSQL.patInfo_getHKID("A'1", "P'1", "k3y"))
+        Assert.Contains("'IMG-1', 'C-1', 'D''Arcy', NOW()", CStr(cSQL.insertImage("IMG-1", "C-1", "D'Arcy")))
+        Assert.Contains("'C-1', 'C:\\O''Neil.jpg', ", CStr(cSQL.insertImageDetail("IMG-1", "C-1", "C:\O'Neil.jpg", "amy")))
+        Assert.Contains("imgDtl_path = 'C:\\O''Neil.jpg', ", CStr(cSQL.updateImageDetail("IMG-1", "C:\O'Neil.jpg", "amy")))
+    End Sub
+
+    <Fact>
+    Public Sub PatientRecordsGroupByTheDialectsFormat()
+        Assert.Contains(" GROUP BY FORMAT(consult_dt,'yyyy/MM/dd HH:mm:ss')", NewSQL(0).fetchPatRcd("P-0001"))
+    End Sub
+
 End Class

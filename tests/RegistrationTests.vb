@@ -47,4 +47,29 @@ Public Class RegistrationTests
         Assert.Throws(Of FormatException)(Function() cSQL.fetchSche(#2026-12-01#, "1 OR 1=1"))
     End Sub
 
+    <Fact>
+    Public Sub RegistrationTextIsEscaped()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Assert.Contains("VALUES ('R-01', 'P''1', '2-0001', 'O''Neil', '', '', 'M1', 'D''Arcy', ",
+                        cSQL.insertReg("R-01", "P'1", "2-0001", "O'Neil", "", "", "M1", "D'Arcy", "", "", "2026/12/01 09:00", "2026/12/01 09:15"))
+        Assert.Contains("VALUES ('R-01', 'P''1', '2-0001', 'O''Neil', '', '', 'M1', 'D''Arcy', ",
+                        cSQL.insertNonScheduleReg("R-01", "P'1", "2-0001", "O'Neil", "", "", "M1", "D'Arcy", "", "", "2026/12/01 09:00"))
+        Dim sUpdate As String = cSQL.updateReg("R'1", "", "O'Neil", "O'Neil", "O'Neil", "", "D'Arcy", "", "", "", "")
+        Assert.Contains("reg_cmp_name_tc = 'O''Neil', ", sUpdate)
+        Assert.EndsWith("update_by = 'D''Arcy', update_dt = NOW() WHERE reg_id = 'R''1'", sUpdate)
+        Assert.EndsWith(" WHERE DATE(r.reg_start_time) = '2026/12/01'  AND p.pat_id = 'P''1'", cSQL.fetchRegList("P'1", "2026/12/01"))
+        Assert.Equal("UPDATE registration SET  regStatus_id = '3', reg_status = '1', update_dt= NOW(), update_by = 'D''Arcy_SelfDiag'  WHERE reg_id = 'R''1'",
+                     cSQL.updateRegStatus("3", 1, "R'1", "D'Arcy"))
+    End Sub
+
+    <Fact>
+    Public Sub ScheduleUpdateWritesNullForAnOffShift()
+        Dim drSchedule As DataRow = Row("schedule_id", "4", "schedule_period", "P1", "schedule_am_start_time", "2026/12/01 09:00", "schedule_am_end_time", "2026/12/01 13:00", "schedule_am_duty", "1",
+                                        "schedule_pm_start_time", DBNull.Value, "schedule_pm_end_time", DBNull.Value, "schedule_pm_duty", "0",
+                                        "schedule_night_start_time", DBNull.Value, "schedule_night_end_time", DBNull.Value, "schedule_night_duty", "0")
+        Assert.StartsWith("UPDATE schedule SET schedule_period = 'P1', schedule_am_start_time = '2026/12/01 09:00', schedule_am_end_time = '2026/12/01 13:00', schedule_am_duty = '1', " &
+                          "schedule_pm_start_time = NULL, schedule_pm_end_time = NULL, schedule_pm_duty = '0', schedule_night_start_time = NULL, schedule_night_end_time = NULL, ",
+                          NewSQL(1).updateSchedule(drSchedule, "amy"))
+    End Sub
+
 End Class

@@ -24,6 +24,9 @@ Public Class SalaryTests
         Dim sReport As String = cSQL.fetchSalaryReport("2026", "12")
         Assert.Equal(2, System.Text.RegularExpressions.Regex.Matches(sReport, "DATE_FORMAT\(r.reg_start_time, '%m'\) = 12 ").Count)
         Assert.Contains(" payGrp_item_name_en payGrp_item_name, ", sReport)
+        Assert.Contains(" pg.payGrp_item_name_en AS payGrp_item_name,   pd.payItem_id,pd.payDtl_name_en AS payDtl_name, ", sReport)
+        Assert.Contains(" GROUP BY r.staff_id, payGrp_item_name, pd.payDtl_type, payDtl_name) AS a  ON a.payItem_id =  pi.payItem_id AND a.staff_id = s.staff_id ", sReport)
+        Assert.Contains(" SELECT s.staff_id,  s.staff_name_en AS staff_name, ", sReport)
         Assert.EndsWith(" ORDER BY staff_id,payGrp_id", sReport)
 
         Dim drSalary As DataRow = Row("staff_id", "2-0001", "payItem_name_tc", "底薪", "payItem_name_sc", "底薪", "payItem_name_en", "Base", "salary_cal_method", "+", "salary_amt", "20000",
@@ -41,6 +44,18 @@ Public Class SalaryTests
         Assert.Contains("'%m') = 3 AND", cSQL.fetchDisctAmt("2026", " 03 "))
         Assert.Throws(Of FormatException)(Function() cSQL.fetchDisctAmt("2026", "3.5"))
         Assert.Throws(Of OverflowException)(Function() cSQL.fetchSalaryReport("99999999999", "3"))
+    End Sub
+
+    <Fact>
+    Public Sub SalaryTextIsEscaped()
+        Dim drSalary As DataRow = Row("staff_id", "2-0001", "payItem_name_tc", "O'Neil", "payItem_name_sc", "", "payItem_name_en", "", "salary_cal_method", "+", "salary_amt", "20000",
+                                      "payGrp_id", "0", "payGrp_item_name_tc", "Elder's", "payGrp_item_name_sc", "", "payGrp_item_name_en", "", "payItem_id", "0",
+                                      "payItem_package", "0", "create_by", "amy", "update_by", "D'Arcy", "salary_id", 7)
+        Dim cSQL As clsSQL = NewSQL(1)
+        Dim sInsert As String = cSQL.InsertSalary(drSalary)
+        Assert.Contains(" VALUES ('2-0001', 'O''Neil', ", sInsert)
+        Assert.Contains(" '0', 'Elder''s', ", sInsert)
+        Assert.Contains(" update_by='D''Arcy', ", cSQL.UpdateSalary(drSalary))
     End Sub
 
 End Class

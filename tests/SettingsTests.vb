@@ -41,6 +41,7 @@ Public Class SettingsTests
     Public Sub DispLocationSteersStockAndLocationTheRest()
         Dim cSQL As clsSQL = NewSQL(1, "tc", "3", "8")
         Assert.EndsWith("WHERE herb_id = 'H-1' AND location_id = 8", cSQL.updateStock("H-1", "5"))
+        Assert.Contains(" and cs.location_id = 8 ORDER BY pd.presDtl_order", cSQL.frmConsultation_GetPresDetail("C-01"))
         Assert.Contains("'0', '3', 'amy', NOW()", cSQL.insertPO("PO-1", "3-0001", "amy", "陳", "陈", "Chan", "", "", "1"))
     End Sub
 

@@ -43,4 +43,35 @@ Public Class StaffTests
         Assert.DoesNotContain("binary", sAdmin)
     End Sub
 
+    <Fact>
+    Public Sub StaffAndGroupTextIsEscaped()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Dim sInsert As String = cSQL.InsertStaff("1-0001", "1-002", "o'neil", "p'w\", "O'Neil", "M1", "q", "a", False, "a'my")
+        Assert.Contains(" 'o''neil', 'p''w\\', 'O''Neil',", sInsert)
+        Assert.EndsWith(" 'a''my', NOW() , 'a''my', NOW())", sInsert)
+        Dim sUpdate As String = cSQL.UpdateStaff("1-0001", "1-002", "o'neil", "pw", "O'Neil", "M1", "q", "a", False, "amy", #2026-12-01#, "b'ob")
+        Assert.Contains("`staff_login_name` = 'o''neil',", sUpdate)
+        Assert.Contains("`staff_name_tc` = 'O''Neil',", sUpdate)
+        Assert.Contains("`update_by` = 'b''ob'", sUpdate)
+        Assert.Contains("VALUES ('1-003', 'Dr''s', 'Dr''s', 'Dr''s', '", cSQL.InsertGroup("1-003", "Dr's", "Dr's", "Dr's", True, "A", "amy", False))
+        Assert.Contains("`staffGrp_name_tc` = 'Dr''s', `staffGrp_name_sc` = 'Dr''s', `staffGrp_name_en` = 'Dr''s',",
+                        cSQL.UpdateGroup("1-003", "Dr's", "Dr's", "Dr's", True, "A", "amy", False, "amy", "2026/12/01"))
+        Assert.Contains("VALUES ('1-003', 'Dr''s', 'Dr''s', 'Dr''s', ", cSQL.insertStaffGroup("1-003", "Dr's", "Dr's", "Dr's", True, True, "amy"))
+        Assert.StartsWith("UPDATE staff_group SET staffGrp_name_tc = 'Dr''s', staffGrp_name_sc = 'Dr''s', staffGrp_name_en = 'Dr''s', ",
+                          cSQL.updateStaffGroup("1-003", "Dr's", "Dr's", "Dr's", True, True, "amy"))
+
+        Dim drStaff As DataRow = NamedRow("staff_id, staffGrp_id, staff_name_tc, staff_name_sc, staff_name_en, branch_id, room_id, id_number, id_type, duty_code, duty_name, duty_grade_code, duty_grade_name, birthday, staff_class, staff_education_level, staff_login_name, staff_login_pw, staff_quest, staff_answer, staff_cmp_qualification, staff_cmp_code, staff_salary, staff_status")
+        drStaff("staff_name_en") = "O'Neil"
+        drStaff("staff_login_pw") = "p'w"
+        Assert.Contains("'O''Neil', 'branch_id'", cSQL.InsertStaff(drStaff, "1-0001", "amy", "k3y"))
+        Assert.Contains("staff_name_en = 'O''Neil', ", CStr(cSQL.UpdateStaff(drStaff, "amy", "k3y")))
+        Assert.Contains("AES_ENCRYPT('p''w','k3y')", cSQL.updatePSW(drStaff, "amy", "k3y"))
+    End Sub
+
+    <Fact>
+    Public Sub PasswordPolicyUpdatesOnlyThePolicyRows()
+        Dim drPolicy As DataRow = NamedRow("set_upper, set_lower, set_num, set_special, set_len, set_Len_Val, set_PwdAge, set_PwdAge_val")
+        Assert.EndsWith("update_dt = NOW() WHERE genSet_name LIKE '%set_%'", NewSQL(1).PwdSetting(drPolicy, "amy"))
+    End Sub
+
 End Class

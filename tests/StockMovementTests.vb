@@ -61,6 +61,39 @@ Public Class StockMovementTests
         Assert.StartsWith("SELECT '0' AS ID, IIF((stkTakeDtl_confirm_qty-currentStk_herb_stk)=0,'0','1') AS MODI, ", sTake)
         Assert.Contains("stkTakeDtl_herb_qty AS stkTakeDtl_herb_cal_qty, ", sTake)
         Assert.Contains("WHERE stkTake_id = 'ST''1' AND ", sTake)
+        Assert.Contains("stkTakeDtl_confirm_qty AS stkTakeDtl_confirm_qty, ", sTake)
+        Assert.Contains("h.herb_status, IIF(h.herb_status = 0, '停用', '啟用') AS herb_status_name, ", sTake)
+        Assert.Contains(" IIF(stkTakeDtl_current_stk = currentStk_herb_stk, 1 , 0) AS bEqual ", sTake)
+    End Sub
+
+    <Fact>
+    Public Sub StockMovementTextIsEscaped()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Assert.Contains("'2-0001', 'O''Neil', ", cSQL.insertPO("PO-1", "2-0001", "amy", "O'Neil", "", "", "", "", "1"))
+        Dim sPO As String = cSQL.updatePO("PO-1", "2-0001", "O'Neil", "", "", "D'Arcy", "", "", "", "", "", "2")
+        Assert.Contains("po_staff_name_tc = 'O''Neil', ", sPO)
+        Assert.Contains("po_confirm_staff_tc = 'D''Arcy', ", sPO)
+        Assert.Contains("NOW(), 'PO-1', 'it''s', ", cSQL.insertStkIn("SI-1", "PO-1", "2-0001", "O'Neil", "", "", "it's", "3"))
+        Assert.Contains("stkIn_remark = 'it''s', ", cSQL.updateStkIn("SI-1", "PO-1", "2-0001", "O'Neil", "", "", "", "", "", "", "it's", "3"))
+        Dim drStkIn As DataRow = NamedRow(StkInColumns & ", stkInDtl_id, stkIn_id")
+        drStkIn("stkInDtl_batch_no") = "B'1"
+        drStkIn("stkInDtl_barcode") = "BC'1"
+        Assert.Contains("'B''1' , ", cSQL.insertStkInDtl("SI-1", drStkIn, "amy"))
+        Assert.Contains("'BC''1' )", cSQL.insertStkInDtl("SI-1", drStkIn, "amy"))
+        Assert.Contains("stkInDtl_batch_no = 'B''1', ", cSQL.updateStkInDtl(drStkIn, "amy"))
+        Assert.Contains("'O''Neil', '陈', 'Chan', NOW(), 'Central', '4', 'it''s', ", cSQL.insertStkShift("SS-1", "2-0001", "amy", "O'Neil", "陈", "Chan", "Central", "4", "it's", "5"))
+        Dim sShift As String = cSQL.updateStkShift("SS-1", "2-0001", "amy", "O'Neil", "", "", "D'Arcy", "", "", "", "Central", "4", "it's", "8")
+        Assert.Contains("stkShift_remark = 'it''s', ", sShift)
+        Assert.Contains("stkShift_confirm_staff_tc = 'D''Arcy', ", sShift)
+        Dim drShift As DataRow = NamedRow("stkShiftDtl_id, stkShift_id, herb_id, stkShiftDtl_herb_name_tc, stkShiftDtl_herb_name_sc, stkShiftDtl_herb_name_en_lt, stkShiftDtl_herb_name_en_py, stkShiftDtl_herb_brand_tc, stkShiftDtl_herb_brand_sc, stkShiftDtl_herb_brand_en, stkShiftDtl_current_stk, stkShiftDtl_current_stk_unit_tc, stkShiftDtl_current_stk_unit_sc, stkShiftDtl_current_stk_unit_en, stkShiftDtl_herb_qty, stkShiftDtl_herb_unit_tc, stkShiftDtl_herb_unit_sc, stkShiftDtl_herb_unit_en, stkShiftDtl_confirm_qty, stkShiftDtl_confirm_unit_tc, stkShiftDtl_confirm_unit_sc, stkShiftDtl_confirm_unit_en, stkShiftDtl_Shift_qty, stkShiftDtl_Shift_unit_tc, stkShiftDtl_Shift_unit_sc, stkShiftDtl_Shift_unit_en, stkShiftDtl_expiry_date, stkShiftDtl_batch_no, stkShiftDtl_weight, stkShiftDtl_ratio, stkShiftDtl_bottle_id, stkShiftDtl_country, stkShiftDtl_version, stkShiftDtl_barCode")
+        drShift("stkShiftDtl_batch_no") = "B'1"
+        drShift("stkShiftDtl_barCode") = "BC'1"
+        Dim sShiftDtl As String = cSQL.insertStkShiftDtl("SS-1", drShift, "amy")
+        Assert.Contains(" 'B''1', ", sShiftDtl)
+        Assert.Contains(" 'BC''1', ", sShiftDtl)
+        Dim sShiftUpdate As String = cSQL.updateStkShiftDtl(drShift, "amy")
+        Assert.Contains("stkShiftDtl_batch_no = 'B''1', ", sShiftUpdate)
+        Assert.Contains("stkShiftDtl_barCode = 'BC''1', ", sShiftUpdate)
     End Sub
 
 End Class

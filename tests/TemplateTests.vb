@@ -51,4 +51,32 @@ Public Class TemplateTests
                      cSQL.GetSubCategory("治則治法", "4"))
     End Sub
 
+    <Fact>
+    Public Sub TemplateTextIsEscaped()
+        Dim cSQL As clsSQL = NewSQL(1)
+        Dim drDict As DataRow = Row("dictCat1_id", "7", "dictTab_id", "T-1", "dictCat1_order", "3", "dictCat1_content", "", "dictCat1_pinyin", "xi'an", "dictCat1_stk_no", "1'2")
+        Assert.Contains("'證''型', 'xi''an', '1''2', ", cSQL.insertDict1(drDict, "證'型", "amy"))
+        Assert.Contains("dictCat1_rel_txt = '證''型', dictCat1_pinyin = 'xi''an', dictCat1_stk_no = '1''2', ", cSQL.updateDict1(drDict, "證'型", "amy"))
+        Dim drAcupoint As DataRow = Row("acupMain_id", "A1", "acupGrp_id", "G1", "acupMain_name_tc", "", "acupMain_name_sc", "", "acupMain_name_en", "",
+                                        "acupMain_pinyin", "he'gu", "acupMain_stk_no", "5'", "acupMain_order", "1")
+        Assert.Contains("'he''gu', '5''', '1', ", cSQL.insertAcupointMain(drAcupoint, "amy"))
+        Assert.Contains("acupMain_pinyin = 'he''gu', acupMain_stk_no = '5''', ", cSQL.updateAcupointMain(drAcupoint, "amy"))
+
+        Dim drGroup As DataRow = Row("cmpAcupGrp_id", "3", "staff_id", "2-0001\", "cmpAcupGrp_name", "O\'Brien", "cmpAcupGrp_order", "1", "create_by", "amy", "update_by", "bob")
+        Assert.Contains(" '2-0001\\',  'O\\''Brien', ", cSQL.SaveCMPAcupGrp(0, "2", "2-000000012", drGroup))
+        Assert.Contains(" `cmpAcupGrp_name`='O\\''Brien', ", cSQL.SaveCMPAcupGrp(1, "2", "", drGroup))
+        Dim drAcup As DataRow = Row("cmpAcup_id", "1", "cmpAcupGrp_id", "2", "cmpAcup_name", "合谷", "cmpAcup_stk_no", "5'", "cmpAcup_pinyin", "he gu", "cmpAcup_remark", "",
+                                    "cmpAcup_order", "1", "create_by", "amy", "update_by", "amy")
+        Assert.Contains("  '合谷',  '5''',  ", cSQL.SaveCMPAcupMain(0, "2", "2-000000007", "2-000000020", drAcup))
+        Assert.Contains(" `cmpAcup_stk_no`='5''', ", cSQL.SaveCMPAcupMain(1, "2", "", "", drAcup))
+        Dim drDetail As DataRow = NamedRow("cmpAcup_id, cmpAcupDtl_grp_id, cmpAcupDtl_main_id, cmpAcupDtl_grp_tc, cmpAcupDtl_grp_sc, cmpAcupDtl_grp_en, cmpAcupDtl_main_tc, cmpAcupDtl_main_sc, cmpAcupDtl_main_en, cmpAcupDtl_order, create_by, update_by")
+        drDetail("cmpAcup_id") = "HQ-000000009"
+        Assert.Contains(" VALUES  ('HQ',  'HQ-000000009', ", cSQL.SaveCMPAcupDetail(0, "HQ", "", drDetail))
+    End Sub
+
+    <Fact>
+    Public Sub FormulaItemsSortCombosFirstForAccess()
+        Assert.Contains(" ORDER BY iif(h.herb_combo = -1, 2, 1) desc, ", NewSQL(0).RefreshItemDetail(2, 0, "2-0001", "lt"))
+    End Sub
+
 End Class
