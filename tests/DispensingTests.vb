@@ -18,8 +18,8 @@ Public Class DispensingTests
         Dim drvDetail As DataRowView = View("dispenseDtl_dispense_qty, dispenseDtl_pres_qty, herb_id, dispenseDtl_unit", {"0", "3", "H-2", "錢"})(0)
         Assert.Equal("UPDATE current_stock SET  currentStk_herb_stk = round(currentStk_herb_stk - 9, 1)  WHERE herb_id = 'H-2' AND  location_id = 2 ",
                      cSQL.dispense_updateHerbStk(drvDetail, dtItems))
-        Assert.Equal("update dispense SET dispense_void_staff_tc = '陳', dispense_void_staff_sc = '陈', dispense_void_staff_en = 'Chan', dispense_void_reason = '退藥', dispense_void_dt = NOW(), regStatus_id = 7, dispense_void_status = 1,update_by = '陳', update_dt = NOW()  WHERE reg_id = 'R-01'",
-                     cSQL.dispense_voidDispList("R-01", "陳", "陈", "Chan", 7, "退藥"))
+        Assert.Equal("update dispense SET dispense_void_staff_tc = '陳', dispense_void_staff_sc = '陈', dispense_void_staff_en = 'Chan', dispense_void_reason = 'patient''s', dispense_void_dt = NOW(), regStatus_id = 7, dispense_void_status = 1,update_by = '陳', update_dt = NOW()  WHERE reg_id = 'R-01'",
+                     cSQL.dispense_voidDispList("R-01", "陳", "陈", "Chan", 7, "patient's"))
 
         Dim sList As String = cSQL.getMedicine_readList("k3y", False, True)
         Assert.Contains("(SELECT * FROM registration WHERE Date_Format(reg_start_time, '%y/%M/%d') = Date_Format(Now(), '%y/%M/%d')) AS r ", sList)
@@ -92,7 +92,6 @@ Public Class DispensingTests
     Public Sub DispensingTextIsEscaped()
         Dim cSQL As clsSQL = NewSQL(1)
         Assert.EndsWith("WHERE herb_barcode = 'A''1' or herb_id = 'A''1'", cSQL.dispense_readHerb("A'1", True))
-        Assert.Contains("dispense_void_reason = 'patient''s', ", cSQL.dispense_voidDispList("R-01", "陳", "陈", "Chan", 7, "patient's"))
         Assert.EndsWith("WHERE d.dispense_id = 'D''1' AND d.dispense_no = '1'", cSQL.fetchDispInfo("D'1", "1"))
         Assert.Contains(" dh.dispHist_batch_no = 'B''1'", cSQL.fetchBatchHist("", "B'1", "lt"))
 

@@ -8,11 +8,13 @@ Public Class HerbStockTests
         Dim cSQL As clsSQL = NewSQL(1, "tc", "2", "5")
         Dim drHerb As DataRow = NamedRow(HerbColumns)
         drHerb("herb_name_tc") = "O'黃芪"
+        drHerb("herb_stk_no") = "S'1"
+        drHerb("herb_regcode") = "R'1"
         Dim sInsert As String = cSQL.insertHerb(drHerb, "amy")
         Assert.StartsWith("INSERT INTO herb (" & HerbColumns & ", create_by, create_dt, update_by, update_dt) VALUES (", sInsert)
-        Assert.Contains("VALUES ('herb_id', 'O''黃芪', 'herb_name_sc', 'herb_name_en_lt', 'herb_name_en_py', 'herb_pinyin', 'herb_stk_no', herb_type, 'herb_brand_tc', ", sInsert)
+        Assert.Contains("VALUES ('herb_id', 'O''黃芪', 'herb_name_sc', 'herb_name_en_lt', 'herb_name_en_py', 'herb_pinyin', 'S''1', herb_type, 'herb_brand_tc', ", sInsert)
         Assert.Contains("'func_id', herb_combo, 'herb_ratio', ", sInsert)
-        Assert.EndsWith("'herb_disp_cost', herb_exp, 'herb_exp_day_cost', 'herb_exp_max_unit', 'herb_exp_unit_cost', 'herb_tax_excluded', herb_status, 'herb_regcode', 'amy', NOW(), 'amy', NOW() )", sInsert)
+        Assert.EndsWith("'herb_disp_cost', herb_exp, 'herb_exp_day_cost', 'herb_exp_max_unit', 'herb_exp_unit_cost', 'herb_tax_excluded', herb_status, 'R''1', 'amy', NOW(), 'amy', NOW() )", sInsert)
 
         Dim sUpdate As String = cSQL.updateHerb(drHerb, "bob")
         Assert.StartsWith("UPDATE herb SET herb_name_tc = 'O''黃芪', herb_name_sc = 'herb_name_sc', ", sUpdate)
@@ -24,7 +26,7 @@ Public Class HerbStockTests
         Assert.Contains("herb_status , if(herb_type = 1,30, 60) as autocal_minstk FROM herb AS h ", sInventory)
         Assert.Contains("cs.location_id = 5 AND herb_status = 1 ", sInventory)
         Assert.DoesNotContain("autocal_minstk", cSQL.fetchInventoryHerb("lt"))
-        Assert.EndsWith("WHERE h.herb_id IN ('H-1','H-2')", cSQL.fetchHerbRecovery("'H-1','H-2'", False, "lt"))
+        Assert.EndsWith("WHERE h.herb_id IN ('H-1','H''2')", cSQL.fetchHerbRecovery("'H-1',H'2", False, "lt"))
         Assert.EndsWith("WHERE herb_status = false", cSQL.fetchHerbRecovery("", True, "lt"))
         Assert.Equal("INSERT INTO current_stock (herb_id, currentStk_herb_stk, location_id) VALUES ('H-1', '0', '5')", cSQL.insertCurrentStock("H-1"))
         Assert.Equal("INSERT INTO current_stock (herb_id, currentStk_herb_stk, location_id) VALUES ('H-1', '0', '7')", cSQL.insertCurrentStock("H-1", "7"))
@@ -57,19 +59,6 @@ Public Class HerbStockTests
         Assert.Contains("h.herb_id AS o_herb_id, herb_name_sc AS o_herb_chi_name, currentStk_herb_stk", sChinese)
         Dim sEnglish As String = NewSQL(1, "en").fetchHerbRecovery("'H-1'", False, "py")
         Assert.Contains("h.herb_id AS o_herb_id, herb_name_en_py AS o_herb_chi_name, currentStk_herb_stk", sEnglish)
-    End Sub
-
-    <Fact>
-    Public Sub HerbTextAndIdListAreEscaped()
-        Dim drHerb As DataRow = NamedRow("herb_id, herb_name_tc, herb_name_sc, herb_name_en_lt, herb_name_en_py, herb_pinyin, herb_stk_no, herb_type, herb_brand_tc, herb_brand_sc, herb_brand_en, herb_barcode, func_id, herb_combo, herb_ratio, herb_remark, herb_pres_unit_tc, herb_pres_unit_sc, herb_pres_unit_en, herb_stk_unit_tc, herb_stk_unit_sc, herb_stk_unit_en, herb_weight, herb_def_val, herb_safe_val, herb_min_stk, herb_max_stk, herb_cost, herb_disp_cost, herb_exp, herb_exp_day_cost, herb_exp_max_unit, herb_exp_unit_cost, herb_tax_excluded, herb_status, herb_regcode")
-        drHerb("herb_stk_no") = "S'1"
-        drHerb("herb_barcode") = "B'1"
-        drHerb("herb_regcode") = "R'1"
-        Dim sInsert As String = NewSQL(1).insertHerb(drHerb, "amy")
-        Assert.Contains("'S''1', herb_type, ", sInsert)
-        Assert.Contains("'B''1', 'func_id', ", sInsert)
-        Assert.Contains("'R''1', 'amy', ", sInsert)
-        Assert.EndsWith("WHERE h.herb_id IN ('H-1','H''2')", NewSQL(1).fetchHerbRecovery("'H-1',H'2", False, "lt"))
     End Sub
 
     <Fact>

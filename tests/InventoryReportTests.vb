@@ -37,8 +37,9 @@ Public Class InventoryReportTests
     Public Sub InventoryReportsForAccessAndChinese()
         Dim sPO As String = NewSQL(0, "tc").report_fetchPODetail("PO-1", "lt")
         Assert.Contains("IIF(h.herb_name_tc IS NULL,h.herb_pinyin,h.herb_name_tc) AS item_name, ", sPO)
-        Assert.Contains("IIF(h.herb_name_en_py IS NULL,h.herb_pinyin,h.herb_name_en_py) AS item_name, ", NewSQL(0, "en").report_fetchSIDetail("SI-1", "py"))
-        Assert.Contains("group by sd.herb_id, h.herb_name_tc, h.herb_pinyin, sd.stkInDtl_herb_brand_tc, h.herb_combo, sd.stkInDtl_herb_unit_tc, sd.stkInDtl_confirm_unit_tc UNION ALL ", NewSQL(0).report_fetchSIDetail("SI-1", "lt"))
+        Dim sStockIn As String = NewSQL(0, "en").report_fetchSIDetail("SI-1", "py")
+        Assert.Contains("IIF(h.herb_name_en_py IS NULL,h.herb_pinyin,h.herb_name_en_py) AS item_name, ", sStockIn)
+        Assert.Contains("group by sd.herb_id, h.herb_name_en_py, h.herb_pinyin, sd.stkInDtl_herb_brand_en, h.herb_combo, sd.stkInDtl_herb_unit_en, sd.stkInDtl_confirm_unit_en UNION ALL ", sStockIn)
         Assert.StartsWith("SELECT h.herb_id as herb_id, IIF(h.herb_name_tc IS NULL,", NewSQL(0).report_fetchSSDetail("SS-1", "lt"))
     End Sub
 

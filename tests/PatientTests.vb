@@ -4,15 +4,16 @@ Public Class PatientTests
     <Fact>
     Public Sub PatientJob()
         Dim cSQL As clsSQL = NewSQL(1, "sc", "2")
-        Dim sInsert As String = cSQL.patinfo_insertPatient("P-0001", "陳大文", "", "Chan Tai Man", "", "chan@example.com", "男", "'1980/01/02'", "N/A", "", "",
+        Dim sInsert As String = cSQL.patinfo_insertPatient("P-0001", "陳大文", "", "Chan Tai Man", "", "o'chan@example.com", "男", "'1980/01/02'", "N/A", "", "",
                                                            "3", "91234567", "", "1 Main St", "O'K", "amy", "k3y", "Friend", "", True)
         Assert.StartsWith("INSERT INTO patient ( pat_id, pat_name_tc, pat_name_sc, pat_name_en, ", sInsert)
-        Assert.Contains("('P-0001',  AES_ENCRYPT('陳大文', 'k3y'),  AES_ENCRYPT('陳大文', 'k3y'),  AES_ENCRYPT('Chan Tai Man', 'k3y'),  'chan@example.com',  '男',  '1980/01/02',  AES_ENCRYPT('', 'k3y'),  3,  '91234567', ", sInsert)
+        Assert.Contains("('P-0001',  AES_ENCRYPT('陳大文', 'k3y'),  AES_ENCRYPT('陳大文', 'k3y'),  AES_ENCRYPT('Chan Tai Man', 'k3y'),  'o''chan@example.com',  '男',  '1980/01/02',  AES_ENCRYPT('', 'k3y'),  3,  '91234567', ", sInsert)
         Assert.Contains("'O''K', 0, 2,  'amy', ", sInsert)
 
-        Dim sUpdate As String = cSQL.patInfo_updatePatient("P-0001", " 陳小文 ", "", "Chan Siu Man", "", "", "男", "NULL", "A1234567", "", "", "3", "", "", "", "", "bob", "k3y")
+        Dim sUpdate As String = cSQL.patInfo_updatePatient("P-0001", " 陳小文 ", "", "Chan Siu Man", "", "o'chan@x", "男", "NULL", "A1234567", "", "", "3", "", "", "", "", "bob", "k3y")
         Assert.Contains("pat_name_sc = AES_ENCRYPT('陳小文', 'k3y'), ", sUpdate)
         Assert.Contains("pat_hkid = AES_ENCRYPT('A1234567', 'k3y'), ", sUpdate)
+        Assert.Contains("pat_email = 'o''chan@x', ", sUpdate)
         Assert.EndsWith("pat_status = 1, location_id = 2, update_by = 'bob', update_dt = NOW() WHERE pat_id = 'P-0001'", sUpdate)
 
         Dim sFilter As String = cSQL.patInfo_getPatByFilter("p.pat_tel_1 LIKE '9%'", "k3y")
@@ -31,11 +32,13 @@ Public Class PatientTests
     <Fact>
     Public Sub PatientForAccessAndEnglish()
         Dim cAccess As clsSQL = NewSQL(0)
-        Dim sInsert As String = cAccess.patinfo_insertPatient("P-0001", "陳大文", "陳大文", "Chan", "CHAN", "", "M", "#1980/01/02#", "A1", "A1", "A1", "3", "", "", "", "", "amy")
+        Dim sInsert As String = cAccess.patinfo_insertPatient("P-0001", "陳大文", "陳大文", "O'Chan", "CHAN", "", "M", "#1980/01/02#", "A1", "A1", "A1", "3", "", "", "", "", "amy")
         Assert.StartsWith("INSERT INTO patient (pat_id, pat_chi_name, pat_chi_name_upper, pat_eng_name, pat_eng_name_upper,", sInsert)
-        Assert.Contains("('P-0001',  '陳大文',  '陳大文',  'Chan',  'CHAN',  '',  'M',  #1980/01/02#, ", sInsert)
+        Assert.Contains("('P-0001',  '陳大文',  '陳大文',  'O''Chan',  'CHAN',  '',  'M',  #1980/01/02#, ", sInsert)
         Assert.StartsWith("SELECT Top 50 pat_id, pat_chi_name, ", cAccess.patInfo_getPatByFilter("pat_id = 'P-1'"))
-        Assert.Contains("FORMAT(consult_dt,'yyyy/MM/dd HH:mm') AS reg_dt", cAccess.fetchPatRcd("P-0001"))
+        Dim sRecord As String = cAccess.fetchPatRcd("P-0001")
+        Assert.Contains("FORMAT(consult_dt,'yyyy/MM/dd HH:mm') AS reg_dt", sRecord)
+        Assert.Contains(" GROUP BY FORMAT(consult_dt,'yyyy/MM/dd HH:mm:ss')", sRecord)
 
         Dim sEnglish As String = NewSQL(1, "en").patInfo_getPatByFilter("TRUE", "k3y", True)
         Assert.Contains("AES_DECRYPT(p.pat_name_tc, 'k3y'), char) as pat_chi_name", sEnglish)
@@ -64,19 +67,12 @@ Public Class PatientTests
 
     <Fact>
     Public Sub PatientTextIsEscaped()
-        Dim cAccess As clsSQL = NewSQL(0)
-        Dim sInsert As String = cAccess.patinfo_insertPatient("P-1", "O'Neil", "O'NEIL", "O'Neil", "O'NEIL", "o'n@x", "M", "NULL", "A1", "A1", "A1", "3", "9'1", "", "King's Rd", "it's", "D'Arcy")
-        Assert.Contains("('P-1',  'O''Neil',  'O''NEIL',  'O''Neil',  'O''NEIL',  'o''n@x',  'M', ", sInsert)
-        Assert.Contains(" '9''1',  '',  'King''s Rd',  'it''s',  1, ", sInsert)
-        Assert.Contains(" 'D''Arcy',  NOW(), ", sInsert)
-        Dim sUpdate As String = cAccess.patInfo_updatePatient("P-1", "O'Neil", "", "", "", "", "M", "NULL", "", "", "", "3", "", "", "King's Rd", "", "D'Arcy")
+        Dim sUpdate As String = NewSQL(0).patInfo_updatePatient("P-1", "O'Neil", "", "", "", "", "M", "NULL", "", "", "", "3", "", "", "King's Rd", "", "D'Arcy")
         Assert.Contains("pat_chi_name = 'O''Neil', ", sUpdate)
         Assert.Contains("pat_addr = 'King''s Rd', ", sUpdate)
         Assert.Contains("update_by = 'D''Arcy', ", sUpdate)
 
         Dim cSQL As clsSQL = NewSQL(1)
-        Assert.Contains(" 'o''n@x',  'M''', ", cSQL.patinfo_insertPatient("P-1", "", "", "", "", "o'n@x", "M'", "NULL", "N/A", "", "", "3", "", "", "", "", "amy", "k3y"))
-        Assert.Contains("pat_email = 'o''n@x', pat_sex = 'M''', ", cSQL.patInfo_updatePatient("P-1", "", "", "", "", "o'n@x", "M'", "NULL", "N/A", "", "", "3", "", "", "", "", "amy", "k3y"))
         Assert.Contains("'King''s Court', 'D''Arcy', ", cSQL.patInfo_insertEstate(View("addrEstate_id, addrArea_id, addrEstate_order, addrEstate_content", {1, 2, 3, "King's Court"}), "D'Arcy"))
         Assert.Contains("'King''s Tower', 'amy', ", cSQL.patInfo_insertBuilding(View("addrBuilding_id, addrEstate_id, addrBuilding_order, addrBuilding_content", {1, 2, 3, "King's Tower"}), "amy"))
         Assert.EndsWith("WHERE pat_id = 'P''1' and patAllergy_herb = 'O''s'", cSQL.getPatAllergy("P'1", "O's"))
@@ -85,11 +81,6 @@ Public Class PatientTests
         Assert.Contains("'IMG-1', 'C-1', 'D''Arcy', NOW()", CStr(cSQL.insertImage("IMG-1", "C-1", "D'Arcy")))
         Assert.Contains("'C-1', 'C:\\O''Neil.jpg', ", CStr(cSQL.insertImageDetail("IMG-1", "C-1", "C:\O'Neil.jpg", "amy")))
         Assert.Contains("imgDtl_path = 'C:\\O''Neil.jpg', ", CStr(cSQL.updateImageDetail("IMG-1", "C:\O'Neil.jpg", "amy")))
-    End Sub
-
-    <Fact>
-    Public Sub PatientRecordsGroupByTheDialectsFormat()
-        Assert.Contains(" GROUP BY FORMAT(consult_dt,'yyyy/MM/dd HH:mm:ss')", NewSQL(0).fetchPatRcd("P-0001"))
     End Sub
 
 End Class

@@ -4,8 +4,8 @@ Public Class RegistrationTests
     <Fact>
     Public Sub RegistrationJob()
         Dim cSQL As clsSQL = NewSQL(1, "en", "2")
-        Assert.Contains("VALUES ('R-01', 'P-01', '2-0001', '李醫師', '李医师', 'Dr Lee', 'M001', '陳', '陈', 'Chan', '2026/12/01 09:00', '2026/12/01 09:15', '1', '1', '0', 'RM1', '5', '2', '陳', NOW(), '陳', NOW() )",
-                        cSQL.insertReg("R-01", "P-01", "2-0001", "李醫師", "李医师", "Dr Lee", "M001", "陳", "陈", "Chan", "2026/12/01 09:00", "2026/12/01 09:15", "5", "RM1"))
+        Assert.Contains("VALUES ('R-01', 'P-01', '2-0001', '李醫師', '李医师', 'Dr O''Lee', 'M001', '陳', '陈', 'Chan', '2026/12/01 09:00', '2026/12/01 09:15', '1', '1', '0', 'RM1', '5', '2', '陳', NOW(), '陳', NOW() )",
+                        cSQL.insertReg("R-01", "P-01", "2-0001", "李醫師", "李医师", "Dr O'Lee", "M001", "陳", "陈", "Chan", "2026/12/01 09:00", "2026/12/01 09:15", "5", "RM1"))
         Dim sUpdate As String = cSQL.updateReg("R-01", "", "", "", "", "", "陳", "2026/12/01 10:00", "", "3", "")
         Assert.StartsWith("UPDATE registration SET staff_id = staff_id, reg_cmp_name_tc = reg_cmp_name_tc, ", sUpdate)
         Assert.Contains("reg_start_time = '2026/12/01 10:00', reg_end_time = reg_end_time, reg_arrive_time = NOW(), room_id = room_id, regStatus_id = '3', reg_status = reg_status, reg_location_id = reg_location_id, update_by = '陳'", sUpdate)
@@ -34,9 +34,9 @@ Public Class RegistrationTests
                                                                 "cmpSchedule_tue", "0", "cmpSchedule_wed", "1", "cmpSchedule_thu", "0", "cmpSchedule_fri", "1",
                                                                 "cmpSchedule_sat", "0", "cmpSchedule_sun", "0", "cmpSchedule_status", "1"), "amy")
         Assert.EndsWith("VALUES ('S1', '2-0001', '2', '0', '2026/12/01', '2026/12/31', '1', '0', '1', '0', '1', '0', '0', '1', '2', 'amy', NOW(), 'amy', NOW() )", sCMPSchedule)
-        Dim sList As String = cSQL.fetchRegList(" P-01 ", "2026/12/01")
+        Dim sList As String = cSQL.fetchRegList(" P'01 ", "2026/12/01")
         Assert.Contains(" CONVERT(AES_DECRYPT(p.pat_name_en ,'tcma'),char) AS pat_name, ", sList)
-        Assert.EndsWith(" WHERE DATE(r.reg_start_time) = '2026/12/01'  AND p.pat_id = 'P-01'", sList)
+        Assert.EndsWith(" WHERE DATE(r.reg_start_time) = '2026/12/01'  AND p.pat_id = 'P''01'", sList)
     End Sub
 
     <Fact>
@@ -51,13 +51,10 @@ Public Class RegistrationTests
     Public Sub RegistrationTextIsEscaped()
         Dim cSQL As clsSQL = NewSQL(1)
         Assert.Contains("VALUES ('R-01', 'P''1', '2-0001', 'O''Neil', '', '', 'M1', 'D''Arcy', ",
-                        cSQL.insertReg("R-01", "P'1", "2-0001", "O'Neil", "", "", "M1", "D'Arcy", "", "", "2026/12/01 09:00", "2026/12/01 09:15"))
-        Assert.Contains("VALUES ('R-01', 'P''1', '2-0001', 'O''Neil', '', '', 'M1', 'D''Arcy', ",
                         cSQL.insertNonScheduleReg("R-01", "P'1", "2-0001", "O'Neil", "", "", "M1", "D'Arcy", "", "", "2026/12/01 09:00"))
         Dim sUpdate As String = cSQL.updateReg("R'1", "", "O'Neil", "O'Neil", "O'Neil", "", "D'Arcy", "", "", "", "")
         Assert.Contains("reg_cmp_name_tc = 'O''Neil', ", sUpdate)
         Assert.EndsWith("update_by = 'D''Arcy', update_dt = NOW() WHERE reg_id = 'R''1'", sUpdate)
-        Assert.EndsWith(" WHERE DATE(r.reg_start_time) = '2026/12/01'  AND p.pat_id = 'P''1'", cSQL.fetchRegList("P'1", "2026/12/01"))
         Assert.Equal("UPDATE registration SET  regStatus_id = '3', reg_status = '1', update_dt= NOW(), update_by = 'D''Arcy_SelfDiag'  WHERE reg_id = 'R''1'",
                      cSQL.updateRegStatus("3", 1, "R'1", "D'Arcy"))
     End Sub

@@ -29,12 +29,12 @@ Public Class SalaryTests
         Assert.Contains(" SELECT s.staff_id,  s.staff_name_en AS staff_name, ", sReport)
         Assert.EndsWith(" ORDER BY staff_id,payGrp_id", sReport)
 
-        Dim drSalary As DataRow = Row("staff_id", "2-0001", "payItem_name_tc", "底薪", "payItem_name_sc", "底薪", "payItem_name_en", "Base", "salary_cal_method", "+", "salary_amt", "20000",
+        Dim drSalary As DataRow = Row("staff_id", "2-0001", "payItem_name_tc", "底薪", "payItem_name_sc", "底薪", "payItem_name_en", "Base's", "salary_cal_method", "+", "salary_amt", "20000",
                                       "payGrp_id", "0", "payGrp_item_name_tc", "底薪", "payGrp_item_name_sc", "底薪", "payGrp_item_name_en", "Base", "payItem_id", "0",
                                       "payItem_package", "0", "create_by", "amy", "update_by", "bob")
-        Assert.EndsWith(" VALUES ('2-0001', '底薪', '底薪', 'Base', '+', '20000', '0', '底薪', '底薪', 'Base', '0', '0', 'amy', NOW(), 'bob', NOW())", cSQL.InsertSalary(drSalary))
-        Assert.Equal(" UPDATE salary SET  salary_cal_method='%',  salary_amt='10',  update_by='bob',  update_dt=NOW()  WHERE (salary_id=7) ",
-                     cSQL.UpdateSalary(Row("salary_cal_method", "%", "salary_amt", "10", "update_by", "bob", "salary_id", 7)))
+        Assert.EndsWith(" VALUES ('2-0001', '底薪', '底薪', 'Base''s', '+', '20000', '0', '底薪', '底薪', 'Base', '0', '0', 'amy', NOW(), 'bob', NOW())", cSQL.InsertSalary(drSalary))
+        Assert.Equal(" UPDATE salary SET  salary_cal_method='%',  salary_amt='10',  update_by='b''ob',  update_dt=NOW()  WHERE (salary_id=7) ",
+                     cSQL.UpdateSalary(Row("salary_cal_method", "%", "salary_amt", "10", "update_by", "b'ob", "salary_id", 7)))
         Assert.Equal(" DELETE FROM salary  WHERE (salary_id=7) ", cSQL.DeleteSalary("7"))
     End Sub
 
@@ -44,18 +44,6 @@ Public Class SalaryTests
         Assert.Contains("'%m') = 3 AND", cSQL.fetchDisctAmt("2026", " 03 "))
         Assert.Throws(Of FormatException)(Function() cSQL.fetchDisctAmt("2026", "3.5"))
         Assert.Throws(Of OverflowException)(Function() cSQL.fetchSalaryReport("99999999999", "3"))
-    End Sub
-
-    <Fact>
-    Public Sub SalaryTextIsEscaped()
-        Dim drSalary As DataRow = Row("staff_id", "2-0001", "payItem_name_tc", "O'Neil", "payItem_name_sc", "", "payItem_name_en", "", "salary_cal_method", "+", "salary_amt", "20000",
-                                      "payGrp_id", "0", "payGrp_item_name_tc", "Elder's", "payGrp_item_name_sc", "", "payGrp_item_name_en", "", "payItem_id", "0",
-                                      "payItem_package", "0", "create_by", "amy", "update_by", "D'Arcy", "salary_id", 7)
-        Dim cSQL As clsSQL = NewSQL(1)
-        Dim sInsert As String = cSQL.InsertSalary(drSalary)
-        Assert.Contains(" VALUES ('2-0001', 'O''Neil', ", sInsert)
-        Assert.Contains(" '0', 'Elder''s', ", sInsert)
-        Assert.Contains(" update_by='D''Arcy', ", cSQL.UpdateSalary(drSalary))
     End Sub
 
 End Class

@@ -4,8 +4,8 @@ Public Class TemplateTests
     <Fact>
     Public Sub TemplateJob()
         Dim cSQL As clsSQL = NewSQL(1, "sc", "2")
-        Assert.Equal("INSERT INTO dictionary_catagory_1 (dictCat1_id, dictTab_id, dictCat1_order, dictCat1_content, dictCat1_rel_txt, dictCat1_pinyin, dictCat1_stk_no, location_id, create_by, create_dt, update_by, update_dt) VALUES ('D1-7', 'T-1', '3', '風''寒', '證型', 'feng han', '12', '2', 'amy', NOW(), 'amy', NOW() )",
-                     cSQL.insertDict1(Row("dictCat1_id", "D1-7", "dictTab_id", "T-1", "dictCat1_order", "3", "dictCat1_content", "風'寒", "dictCat1_pinyin", "feng han", "dictCat1_stk_no", "12"), "證型", "amy"))
+        Assert.Equal("INSERT INTO dictionary_catagory_1 (dictCat1_id, dictTab_id, dictCat1_order, dictCat1_content, dictCat1_rel_txt, dictCat1_pinyin, dictCat1_stk_no, location_id, create_by, create_dt, update_by, update_dt) VALUES ('D1-7', 'T-1', '3', '風''寒', '證型', 'feng''an', '12', '2', 'amy', NOW(), 'amy', NOW() )",
+                     cSQL.insertDict1(Row("dictCat1_id", "D1-7", "dictTab_id", "T-1", "dictCat1_order", "3", "dictCat1_content", "風'寒", "dictCat1_pinyin", "feng'an", "dictCat1_stk_no", "12"), "證型", "amy"))
         Assert.Equal("SELECT dictCat2_id, dictCat1_id, dictCat2_order, dictCat2_content, dictCat2_rel_txt, dictCat2_pinyin, dictCat2_stk_no , location_id, create_by, create_dt, update_by, update_dt FROM dictionary_catagory_2 ORDER BY dictCat2_order",
                      cSQL.fetchDict2(True))
 
@@ -16,9 +16,9 @@ Public Class TemplateTests
                      cSQL.SaveCMPFormulaGrp(1, "2", "", drGroup))
         Assert.Equal(" DELETE FROM `cmp_formula_group`  WHERE (`cmpFormulaGrp_id`='2-000000015') ", cSQL.SaveCMPFormulaGrp(2, "2", psID:="2-000000015"))
 
-        Dim drAcup As DataRow = Row("cmpAcup_id", "1", "cmpAcupGrp_id", "2", "cmpAcup_name", "合谷", "cmpAcup_stk_no", "5", "cmpAcup_pinyin", "he gu", "cmpAcup_remark", "",
+        Dim drAcup As DataRow = Row("cmpAcup_id", "1", "cmpAcupGrp_id", "2", "cmpAcup_name", "合谷", "cmpAcup_stk_no", "5'", "cmpAcup_pinyin", "he gu", "cmpAcup_remark", "",
                                     "cmpAcup_order", "1", "create_by", "amy", "update_by", "amy")
-        Assert.Contains("VALUES  ('2-000000021',  '2',  '2-000000009',  '合谷',  '5',  'he gu',  '',  '1',  'amy', NOW() , 'amy', NOW())",
+        Assert.Contains("VALUES  ('2-000000021',  '2',  '2-000000009',  '合谷',  '5''',  'he gu',  '',  '1',  'amy', NOW() , 'amy', NOW())",
                         cSQL.SaveCMPAcupMain(0, "2", "2-000000007", "2-000000020", drAcup))
         drAcup("cmpAcupGrp_id") = "2-000000003"
         Assert.Contains("'2-000000003',  '合谷'", cSQL.SaveCMPAcupMain(0, "2", "2-000000007", "2-000000020", drAcup))
@@ -55,7 +55,6 @@ Public Class TemplateTests
     Public Sub TemplateTextIsEscaped()
         Dim cSQL As clsSQL = NewSQL(1)
         Dim drDict As DataRow = Row("dictCat1_id", "7", "dictTab_id", "T-1", "dictCat1_order", "3", "dictCat1_content", "", "dictCat1_pinyin", "xi'an", "dictCat1_stk_no", "1'2")
-        Assert.Contains("'證''型', 'xi''an', '1''2', ", cSQL.insertDict1(drDict, "證'型", "amy"))
         Assert.Contains("dictCat1_rel_txt = '證''型', dictCat1_pinyin = 'xi''an', dictCat1_stk_no = '1''2', ", cSQL.updateDict1(drDict, "證'型", "amy"))
         Dim drAcupoint As DataRow = Row("acupMain_id", "A1", "acupGrp_id", "G1", "acupMain_name_tc", "", "acupMain_name_sc", "", "acupMain_name_en", "",
                                         "acupMain_pinyin", "he'gu", "acupMain_stk_no", "5'", "acupMain_order", "1")
@@ -67,7 +66,6 @@ Public Class TemplateTests
         Assert.Contains(" `cmpAcupGrp_name`='O\\''Brien', ", cSQL.SaveCMPAcupGrp(1, "2", "", drGroup))
         Dim drAcup As DataRow = Row("cmpAcup_id", "1", "cmpAcupGrp_id", "2", "cmpAcup_name", "合谷", "cmpAcup_stk_no", "5'", "cmpAcup_pinyin", "he gu", "cmpAcup_remark", "",
                                     "cmpAcup_order", "1", "create_by", "amy", "update_by", "amy")
-        Assert.Contains("  '合谷',  '5''',  ", cSQL.SaveCMPAcupMain(0, "2", "2-000000007", "2-000000020", drAcup))
         Assert.Contains(" `cmpAcup_stk_no`='5''', ", cSQL.SaveCMPAcupMain(1, "2", "", "", drAcup))
         Dim drDetail As DataRow = NamedRow("cmpAcup_id, cmpAcupDtl_grp_id, cmpAcupDtl_main_id, cmpAcupDtl_grp_tc, cmpAcupDtl_grp_sc, cmpAcupDtl_grp_en, cmpAcupDtl_main_tc, cmpAcupDtl_main_sc, cmpAcupDtl_main_en, cmpAcupDtl_order, create_by, update_by")
         drDetail("cmpAcup_id") = "HQ-000000009"
