@@ -166,18 +166,18 @@ Partial Public Class clsSQL
         SQL += " count(pd.pres_id) as pres_id,"
         SQL += " count(ad.acup_id) as acup_id,"
         SQL += " count(payDtl.pay_id) as pay_id"
-        SQL += " FROM consultation c"
-        SQL += " LEFT JOIN image i ON c.consult_id = i.consult_id "
-        SQL += " LEFT JOIN prescription p on c.consult_id = p.consult_id"
-        SQL += " LEFT JOIN prescription pd on p.pres_id = pd.pres_id"
-        SQL += " LEFT JOIN acupoint a on c.consult_id = a.consult_id"
-        SQL += " LEFT JOIN acupoint_detail ad on a.acup_id = ad.acup_id"
-        SQL += " left JOIN payment pay on c.reg_id = pay.reg_id"
+        SQL += " FROM ((((((consultation c"
+        SQL += " LEFT JOIN image i ON c.consult_id = i.consult_id) "
+        SQL += " LEFT JOIN prescription p on c.consult_id = p.consult_id)"
+        SQL += " LEFT JOIN prescription pd on p.pres_id = pd.pres_id)"
+        SQL += " LEFT JOIN acupoint a on c.consult_id = a.consult_id)"
+        SQL += " LEFT JOIN acupoint_detail ad on a.acup_id = ad.acup_id)"
+        SQL += " left JOIN payment pay on c.reg_id = pay.reg_id)"
         SQL += " LEFT JOIN payment_detail payDtl on pay.pay_id = payDtl.pay_id"
 
         SQL += " WHERE c.pat_id = '" & psPatID & "' " & psFilter & " "
 
-        SQL += " GROUP BY " & IIf(type = 0, "FORMAT(consult_dt,'yyyy/MM/dd HH:mm:ss')", "DATE_FORMAT(consult_dt,'%Y/%m/%d %H:%i:%s')")
+        SQL += " GROUP BY " & IIf(type = 0, "c.consult_dt, FORMAT(consult_dt,'yyyy/MM/dd HH:mm'), i.img_cmp_name_" & msLang & ", c.reg_id", "DATE_FORMAT(consult_dt,'%Y/%m/%d %H:%i:%s')")
         SQL += " ORDER BY c.consult_dt DESC"
 
         Return SQL

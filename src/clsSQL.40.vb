@@ -199,7 +199,8 @@ Partial Public Class clsSQL
 
     ''' <summary>
     ''' Grouping by herb_id merges repeated detail lines for one herb, summing current stock and
-    ''' confirmed quantity. The name test is spelled IIF for type 0 and IF otherwise.
+    ''' confirmed quantity. The name test is spelled IIF for type 0 and IF otherwise, and type 0
+    ''' also groups by the other selected columns, as Access asks.
     ''' </summary>
     Public Function report_fetchSSDetail(ByVal psSI_no As String, ByVal psItemEngName As String) As String
         SQL = "SELECT "
@@ -218,7 +219,7 @@ Partial Public Class clsSQL
         SQL = SQL + "WHERE "
         SQL = SQL + "s.herb_id = h.herb_id AND "
         SQL = SQL + "s.stkShift_id = '" & Replace(psSI_no, "'", "''") & "'"
-        SQL = SQL & " group by h.herb_id"
+        SQL = SQL & " group by h.herb_id" & IIf(type = 0, ", h.herb_name_" & msLang & IIf(msLang = "en", IIf(psItemEngName = "lt", "_lt", "_py"), "") & ", h.herb_pinyin, h.herb_brand_" & msLang & ", h.herb_stk_unit_" & msLang & ", s.stkShiftDtl_shift_qty, s.stkShiftDtl_shift_unit_" & msLang & ", s.stkShiftDtl_current_stk_unit_" & msLang & ", s.stkShiftDtl_confirm_unit_" & msLang, "")
         Return SQL
     End Function
 

@@ -52,7 +52,7 @@ Partial Public Class clsSQL
 
         SQL = "SELECT * " & _
                 "FROM pregnant " & _
-                "WHERE pat_id = '" & sPatNo & "' " & _
+                "WHERE pat_id = '" & SqlText(sPatNo) & "' " & _
                 "AND pg_end_dt is null"
 
         Return SQL
@@ -64,7 +64,7 @@ Partial Public Class clsSQL
 
 
         SQL = "INSERT INTO pregnant (pat_id, pg_start_dt, pg_period, create_by, create_dt, update_by, update_dt) VALUES "
-        SQL &= "('" & sPatNo & "', NOW(), " & sPatPeriod & ", '" & sStaffName & "', NOW(), '" & sStaffName & "', NOW())"
+        SQL &= "('" & SqlText(sPatNo) & "', NOW(), " & sPatPeriod & ", '" & SqlText(sStaffName) & "', NOW(), '" & SqlText(sStaffName) & "', NOW())"
 
         Return SQL
     End Function
@@ -74,12 +74,12 @@ Partial Public Class clsSQL
         If type = 0 Then
             SQL = "UPDATE `patient` SET "
             SQL &= " `pat_pg`= -1, `pat_pg_time` = `pat_pg_time`+ 1"
-            SQL &= " WHERE (`pat_id`='" & sPatNo & "')"
+            SQL &= " WHERE (`pat_id`='" & SqlText(sPatNo) & "')"
 
         Else
             SQL = "UPDATE patient SET "
             SQL &= " pat_pg = 1, pat_pg_time = pat_pg_time + 1"
-            SQL &= " WHERE pat_id='" & sPatNo & "'"
+            SQL &= " WHERE pat_id='" & SqlText(sPatNo) & "'"
         End If
 
         Return SQL
@@ -89,8 +89,8 @@ Partial Public Class clsSQL
     Public Function frmConsultation_GetMaxPregnantID(ByVal sPatNo As String) As String
         SQL = "SELECT pg_id " & _
                 "FROM pregnant " & _
-                "WHERE pat_id = '" & sPatNo & "' AND "
-        SQL &= "pg_start_dt IN (SELECT max(pg_start_dt) FROM pregnant WHERE pat_id = '" & sPatNo & "')"
+                "WHERE pat_id = '" & SqlText(sPatNo) & "' AND "
+        SQL &= "pg_start_dt IN (SELECT max(pg_start_dt) FROM pregnant WHERE pat_id = '" & SqlText(sPatNo) & "')"
 
         Return SQL
 
@@ -103,14 +103,14 @@ Partial Public Class clsSQL
         If sEndPeriod = "END" Then
             SQL = "UPDATE pregnant SET "
             SQL &= "pg_end_dt = NOW(), "
-            SQL &= "update_by = '" & sStaffName & "', "
+            SQL &= "update_by = '" & SqlText(sStaffName) & "', "
             SQL &= "update_dt = NOW() "
             SQL &= String.Concat("WHERE pg_id = " & sPregnantID)
 
         ElseIf sEndPeriod = "PERIOD" Then
             SQL = "UPDATE pregnant SET "
             SQL &= "pg_period = " & sPatPeriod & ", "
-            SQL &= "update_by = '" & sStaffName & "', "
+            SQL &= "update_by = '" & SqlText(sStaffName) & "', "
             SQL &= "update_dt = NOW() "
             SQL &= String.Concat("WHERE pg_id = " & sPregnantID)
         End If
@@ -125,14 +125,14 @@ Partial Public Class clsSQL
         SQL = "INSERT INTO patient_allergy "
         SQL &= " (pat_id, patAllergy_herb, location_id , create_by, create_dt, update_by, update_dt) "
         SQL &= " VALUES "
-        SQL &= " ('" & sPatNo & "', '" & Replace(sItemName.Trim, "'", "''") & "', " & sLocationID & " ,'" & sStaffName & "', NOW(),'" & sStaffName & "', NOW())"
+        SQL &= " ('" & SqlText(sPatNo) & "', '" & Replace(sItemName.Trim, "'", "''") & "', " & sLocationID & " ,'" & SqlText(sStaffName) & "', NOW(),'" & SqlText(sStaffName) & "', NOW())"
 
         Return SQL
 
     End Function
 
     Public Function frmConsultation_DeleteAllergyItem(ByVal sPatNo As String) As String
-        SQL = "DELETE FROM patient_allergy WHERE pat_id = '" & sPatNo & "'"
+        SQL = "DELETE FROM patient_allergy WHERE pat_id = '" & SqlText(sPatNo) & "'"
 
         Return SQL
     End Function
@@ -145,9 +145,9 @@ Partial Public Class clsSQL
         SQL &= " `massage_cmp_name_tc`, `massage_cmp_name_sc`, `massage_cmp_name_en`,`massage_remark`, `location_id`, "
         SQL &= " `create_by`, `create_dt`, `update_by`, `update_dt`) "
         SQL &= " VALUES "
-        SQL &= " ('" & psConsultNo & "-M01', '" & psRegNo & "', '" & psConsultNo & "', "
-        SQL &= " '" & psStaffName_tc & "','" & psStaffName_sc & "','" & psStaffName_en & "','" & Replace(drv("massage_remark").ToString(), "'", "''") & "', " & sLocationID & ", "
-        SQL &= " '" & psCreateBy & "', '" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "', '" & psStaffName_tc & "', NOW())"
+        SQL &= " ('" & SqlText(psConsultNo) & "-M01', '" & SqlText(psRegNo) & "', '" & SqlText(psConsultNo) & "', "
+        SQL &= " '" & SqlText(psStaffName_tc) & "','" & SqlText(psStaffName_sc) & "','" & SqlText(psStaffName_en) & "','" & Replace(drv("massage_remark").ToString(), "'", "''") & "', " & sLocationID & ", "
+        SQL &= " '" & SqlText(psCreateBy) & "', '" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "', '" & SqlText(psStaffName_tc) & "', NOW())"
 
         drv = Nothing
 
@@ -155,7 +155,7 @@ Partial Public Class clsSQL
     End Function
 
     Public Function DeleteMassage(ByVal psConsultNo As String) As String
-        SQL = "DELETE FROM massage WHERE consult_id = '" & psConsultNo & "'"
+        SQL = "DELETE FROM massage WHERE consult_id = '" & SqlText(psConsultNo) & "'"
 
         Return SQL
     End Function
@@ -195,7 +195,7 @@ Partial Public Class clsSQL
             SQL &= " r.staff_id = '' AND"
         Else
             If iShowAll = 0 AndAlso sCMPCode <> "" Then
-                SQL &= " r.staff_id = '" & sStaffNo & "' AND"
+                SQL &= " r.staff_id = '" & SqlText(sStaffNo) & "' AND"
             End If
         End If
 
@@ -213,7 +213,7 @@ Partial Public Class clsSQL
     Public Function ucConsultation_GetTempStatus(ByVal sRegNo As String) As String
 
         SQL = "SELECT  MAX(tempStatus_id) as max_tempStatus_id, reg_id, regStatus_id "
-        SQL &= " FROM temp_status WHERE reg_id = '" & sRegNo & "' AND regStatus_id <> 0 GROUP BY reg_id, regStatus_id"
+        SQL &= " FROM temp_status WHERE reg_id = '" & SqlText(sRegNo) & "' AND regStatus_id <> 0 GROUP BY reg_id, regStatus_id"
 
         Return SQL
     End Function
@@ -221,8 +221,8 @@ Partial Public Class clsSQL
     Public Function ucConsultation_UpdateStatus(ByVal sRegNo As String, ByVal sStaffName As String) As String
 
         SQL = "UPDATE `registration` SET "
-        SQL &= " `regStatus_id`='4', update_by = '" & sStaffName & "', update_dt = now() "
-        SQL &= " WHERE (`reg_id`='" & sRegNo & "')"
+        SQL &= " `regStatus_id`='4', update_by = '" & SqlText(sStaffName) & "', update_dt = now() "
+        SQL &= " WHERE (`reg_id`='" & SqlText(sRegNo) & "')"
 
         Return SQL
 
@@ -232,7 +232,7 @@ Partial Public Class clsSQL
                                                 ByVal iStatusID As Integer) As String
 
         SQL = "INSERT INTO temp_status (reg_id, regStatus_id) VALUES "
-        SQL &= "('" & sRegNo & "'," & iStatusID & ")"
+        SQL &= "('" & SqlText(sRegNo) & "'," & iStatusID & ")"
 
         Return SQL
     End Function
@@ -262,14 +262,14 @@ Partial Public Class clsSQL
         '-------------------------------UDPATE STATUS ONLY-----------------------------------
         If sCMPCode = "" Then
             SQL = "UPDATE `registration` SET "
-            SQL &= " `regStatus_id`=" & iStatusID & " , update_by = '" & sStaffName_tc & "', update_dt = now() "
-            SQL &= " WHERE (`reg_id`='" & sRegNo & "')"
+            SQL &= " `regStatus_id`=" & iStatusID & " , update_by = '" & SqlText(sStaffName_tc) & "', update_dt = now() "
+            SQL &= " WHERE (`reg_id`='" & SqlText(sRegNo) & "')"
         Else
             '-------------------------------UDPATE CMP, STATUS-----------------------------------
             SQL = "UPDATE `registration` SET "
-            SQL &= " `reg_cmp_name_tc` = " & " '" & sStaffName_tc & "',`reg_cmp_name_sc` = " & " '" & sStaffName_sc & "',`reg_cmp_name_en` = " & " '" & sStaffName_en & "', `reg_cmp_code` = '" & sCMPCode & "', `staff_id` =  '" & sStaff_no & "' ,"
-            SQL &= " `regStatus_id`=" & iStatusID & " , update_by = '" & sStaffName_tc & "', update_dt = now() "
-            SQL &= " WHERE (`reg_id`='" & sRegNo & "')"
+            SQL &= " `reg_cmp_name_tc` = " & " '" & SqlText(sStaffName_tc) & "',`reg_cmp_name_sc` = " & " '" & SqlText(sStaffName_sc) & "',`reg_cmp_name_en` = " & " '" & SqlText(sStaffName_en) & "', `reg_cmp_code` = '" & SqlText(sCMPCode) & "', `staff_id` =  '" & SqlText(sStaff_no) & "' ,"
+            SQL &= " `regStatus_id`=" & iStatusID & " , update_by = '" & SqlText(sStaffName_tc) & "', update_dt = now() "
+            SQL &= " WHERE (`reg_id`='" & SqlText(sRegNo) & "')"
 
         End If
 
@@ -281,7 +281,7 @@ Partial Public Class clsSQL
     Public Function frmConsultation_CheckPK(ByVal sRegNo As String) As String
 
 
-        SQL = "SELECT COUNT(*) as count_id FROM consultation WHERE reg_id = '" & sRegNo & "'"
+        SQL = "SELECT COUNT(*) as count_id FROM consultation WHERE reg_id = '" & SqlText(sRegNo) & "'"
 
 
         Return SQL
@@ -289,7 +289,7 @@ Partial Public Class clsSQL
 
     Public Function frmConsultation_GetReEditPK(ByVal sRegNo As String) As String
 
-        SQL = "SELECT consult_id FROM consultation WHERE reg_id = '" & sRegNo & "'"
+        SQL = "SELECT consult_id FROM consultation WHERE reg_id = '" & SqlText(sRegNo) & "'"
 
 
         Return SQL
@@ -298,7 +298,7 @@ Partial Public Class clsSQL
 
     Public Function frmConsultation_GetCMPItemFreq(ByVal sStaffNo As String) As String
 
-        SQL = "SELECT * FROM cmp_herb_frequency where staff_id = '" & sStaffNo & "'"
+        SQL = "SELECT * FROM cmp_herb_frequency where staff_id = '" & SqlText(sStaffNo) & "'"
 
         Return SQL
     End Function
@@ -308,8 +308,8 @@ Partial Public Class clsSQL
         '-------------------------------UPDATE FREQ-----------------------------------
         SQL = "UPDATE `cmp_herb_frequency` SET "
         SQL &= " `cmpHerbFreq_count`=" & "`cmpHerbFreq_count` - 1 "
-        SQL &= " WHERE (`staff_id`='" & sStaffNo & "'"
-        SQL &= " AND `herb_id`='" & sItemNo & "')"
+        SQL &= " WHERE (`staff_id`='" & SqlText(sStaffNo) & "'"
+        SQL &= " AND `herb_id`='" & SqlText(sItemNo) & "')"
 
         Return SQL
 
@@ -319,7 +319,7 @@ Partial Public Class clsSQL
 
         '-------------------------------INSERT FREQ-----------------------------------
         SQL = "INSERT INTO `cmp_herb_frequency` VALUES "
-        SQL &= " ('" & sStaffNo & "', '" & sItemNo & "', -1)"
+        SQL &= " ('" & SqlText(sStaffNo) & "', '" & SqlText(sItemNo) & "', -1)"
 
 
         Return SQL
@@ -329,9 +329,9 @@ Partial Public Class clsSQL
     Public Function frmConsultation_InsertCentralize(ByVal psConsultNo As String, ByVal psPatNo As String, ByVal psRegNo As String, ByVal psStaffNo As String, ByVal sStaffName As String, ByVal sCMPCode As String, ByVal pdvConsult As DataView, ByVal pdtConsultDt As Date, ByVal psCreateBy As String, ByVal pdtCreateDt As Date, Optional ByVal psencrypt_key As String = "", Optional ByVal psReDiagnosis As String = "", Optional ByVal psReDispStaffNo As String = "")
 
         SQL = "INSERT INTO telsato_clinic_centralize (pat_id,reg_id,consult_id,update_dt) VALUES "
-        SQL &= "('" & psPatNo & "', "
-        SQL &= "'" & psRegNo & "', "
-        SQL &= "'" & psConsultNo & "', "
+        SQL &= "('" & SqlText(psPatNo) & "', "
+        SQL &= "'" & SqlText(psRegNo) & "', "
+        SQL &= "'" & SqlText(psConsultNo) & "', "
         SQL &= "'" & Format(pdtConsultDt, "yyyy/MM/dd HH:mm:ss") & "')"
 
         Return SQL

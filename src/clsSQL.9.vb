@@ -190,14 +190,15 @@ Partial Public Class clsSQL
                 End If
                 SQL = "INSERT INTO `prescription_reason` (`pres_id`, `allergy_id` ,`pres_reason_item_a`, `pres_reason_item_b`,"
                 SQL += " `pres_reason`, `create_by`, `create_dt`, `update_by`, `update_dt`) "
-                SQL += " VALUES "
+                SQL += IIf(type = 0, " SELECT * FROM (", " VALUES ")
                 For i As Integer = 0 To pdvGetPresReason.Count - 1
-                    If i > 0 Then SQL += ","
-                    SQL += " ('" & EscapeText(sNewPresID) & "', '" & EscapeText(.Item(i).Item("allergy_id").ToString) & "', "
+                    If i > 0 Then SQL += IIf(type = 0, " UNION ALL", ",")
+                    SQL += IIf(type = 0, " SELECT '", " ('") & EscapeText(sNewPresID) & "', '" & EscapeText(.Item(i).Item("allergy_id").ToString) & "', "
                     SQL += " '" & EscapeText(.Item(i).Item("pres_reason_item_a").ToString) & "', '" & EscapeText(.Item(i).Item("pres_reason_item_b").ToString) & "', "
                     SQL += " '" & EscapeText(.Item(i).Item("pres_reason").ToString) & "', "
-                    SQL += " '" & EscapeText(psCreateBy) & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & EscapeText(psStaffName) & "',NOW())"
+                    SQL += " '" & EscapeText(psCreateBy) & "','" & Format(pdtCreateDt, "yyyy/MM/dd HH:mm:ss") & "','" & EscapeText(psStaffName) & "',NOW()" & IIf(type = 0, " FROM (SELECT COUNT(*) AS n FROM `prescription_reason`) AS t", ")")
                 Next
+                If type = 0 Then SQL += ") AS r"
             End With
         End If
         Return SQL

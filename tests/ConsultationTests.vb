@@ -119,7 +119,10 @@ Public Class ConsultationTests
         Dim sReason As String = cSQL.SavePresResson("C-01", "陳", "M001", dvReason, "amy", #2026-12-01 09:40#)
         Assert.Contains(" VALUES  ('C-01-2', 'AL-1',  'a1', 'b1',  'r1',  'amy','2026/12/01 09:40:00','陳',NOW()), ('C-01-2', 'AL-2',  'a2', 'b2',  'r2', ", sReason)
         dvReason(0)("pres_id") = "C-00-1"
-        Assert.Contains(" VALUES  ('C-00-1', 'AL-1', ", cSQL.SavePresResson("C-01", "陳", "M001", dvReason, "amy", #2026-12-01 09:40#))
+        Dim sAccess As String = NewSQL(0).SavePresResson("C-01", "陳", "M001", dvReason, "amy", #2026-12-01 09:40#)
+        Assert.Contains(" SELECT * FROM ( SELECT 'C-00-1', 'AL-1', ", sAccess)
+        Assert.Contains("NOW() FROM (SELECT COUNT(*) AS n FROM `prescription_reason`) AS t UNION ALL SELECT 'C-00-1', 'AL-2', ", sAccess)
+        Assert.EndsWith(" AS t) AS r", sAccess)
         Assert.Equal("", cSQL.SavePresResson("C-01", "陳", "M001", New DataView(dvReason.Table.Clone()), "amy", #2026-12-01 09:40#))
     End Sub
 
@@ -135,6 +138,10 @@ Public Class ConsultationTests
         Dim sPatient As String = cSQL.frmConsultation_UpdatePatient(True, False, False, 0, "", "P'1", "D'Arcy")
         Assert.Contains(" update_by='D''Arcy', ", sPatient)
         Assert.EndsWith(" WHERE (pat_id='P''1')", sPatient)
+        Assert.Contains(" ('C''1-M01', 'R''1', 'C''1',  'O''Neil','O''Neil','O''Neil','', 1,  'amy', '2026/12/01 00:00:00', 'O''Neil', NOW())",
+                        cSQL.InsertMassage("C'1", "R'1", "O'Neil", "O'Neil", "O'Neil", View("massage_remark", {""}), "amy", #2026-12-01#))
+        Assert.EndsWith(" consult_id = 'C''1'", cSQL.DeleteMassage("C'1"))
+        Assert.EndsWith(" VALUES ('P''1', 'R''1', 'C''1', '2026/12/01 00:00:00')", cSQL.frmConsultation_InsertCentralize("C'1", "P'1", "R'1", "", "", "", Nothing, #2026-12-01#, "amy", #2026-12-01#))
     End Sub
 
 End Class

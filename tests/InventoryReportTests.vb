@@ -40,7 +40,9 @@ Public Class InventoryReportTests
         Dim sStockIn As String = NewSQL(0, "en").report_fetchSIDetail("SI-1", "py")
         Assert.Contains("IIF(h.herb_name_en_py IS NULL,h.herb_pinyin,h.herb_name_en_py) AS item_name, ", sStockIn)
         Assert.Contains("group by sd.herb_id, h.herb_name_en_py, h.herb_pinyin, sd.stkInDtl_herb_brand_en, h.herb_combo, sd.stkInDtl_herb_unit_en, sd.stkInDtl_confirm_unit_en UNION ALL ", sStockIn)
-        Assert.StartsWith("SELECT h.herb_id as herb_id, IIF(h.herb_name_tc IS NULL,", NewSQL(0).report_fetchSSDetail("SS-1", "lt"))
+        Dim sShift As String = NewSQL(0).report_fetchSSDetail("SS-1", "lt")
+        Assert.StartsWith("SELECT h.herb_id as herb_id, IIF(h.herb_name_tc IS NULL,", sShift)
+        Assert.EndsWith(" group by h.herb_id, h.herb_name_tc, h.herb_pinyin, h.herb_brand_tc, h.herb_stk_unit_tc, s.stkShiftDtl_shift_qty, s.stkShiftDtl_shift_unit_tc, s.stkShiftDtl_current_stk_unit_tc, s.stkShiftDtl_confirm_unit_tc", sShift)
     End Sub
 
     <Theory>

@@ -38,7 +38,9 @@ Public Class PatientTests
         Assert.StartsWith("SELECT Top 50 pat_id, pat_chi_name, ", cAccess.patInfo_getPatByFilter("pat_id = 'P-1'"))
         Dim sRecord As String = cAccess.fetchPatRcd("P-0001")
         Assert.Contains("FORMAT(consult_dt,'yyyy/MM/dd HH:mm') AS reg_dt", sRecord)
-        Assert.Contains(" GROUP BY FORMAT(consult_dt,'yyyy/MM/dd HH:mm:ss')", sRecord)
+        Assert.Contains(" FROM ((((((consultation c LEFT JOIN image i ON c.consult_id = i.consult_id)  LEFT JOIN prescription p on c.consult_id = p.consult_id) ", sRecord)
+        Assert.Contains(" left JOIN payment pay on c.reg_id = pay.reg_id) LEFT JOIN payment_detail payDtl ", sRecord)
+        Assert.Contains(" GROUP BY c.consult_dt, FORMAT(consult_dt,'yyyy/MM/dd HH:mm'), i.img_cmp_name_tc, c.reg_id ORDER BY", sRecord)
 
         Dim sEnglish As String = NewSQL(1, "en").patInfo_getPatByFilter("TRUE", "k3y", True)
         Assert.Contains("AES_DECRYPT(p.pat_name_tc, 'k3y'), char) as pat_chi_name", sEnglish)
