@@ -5,9 +5,9 @@ Partial Public Class clsSQL
     Public Function dispense_readDispDetail(ByVal psDispID As String, ByVal psDispNo As String, ByVal psItemEngName As String) As String
         SQL = "SELECT "
         Select Case type
-            Case PreviewOption.local
+            Case 0
                 SQL += " iif(dispenseDtl_combo = TRUE, '複', '單') as dispense_combo, "
-            Case PreviewOption.reprint
+            Case 1
                 Select Case (msLang)
                     Case ("tc")
                         SQL += " if(dispenseDtl_combo = 1, '複', '單') as dispense_combo, "
@@ -35,7 +35,7 @@ Partial Public Class clsSQL
         SQL += "dispenseDtl_dispense_qty, "
         SQL += "dispenseDtl_barcode, "
         SQL += "dispenseDtl_unit_" & msLang & " AS dispenseDtl_unit "
-        If type = PreviewOption.reprint Then
+        If type = 1 Then
             SQL += " , dispenseDtl_batch_no "
             SQL += " , dispenseDtl_expiry_dt "
             SQL += " , dispenseDtl_remark "
@@ -49,9 +49,9 @@ Partial Public Class clsSQL
     Public Function dispense_readHandDispDetail(ByVal psDispID As String, ByVal psDispNo As String, ByVal psItemEngName As String) As String
         SQL = "SELECT "
         Select Case type
-            Case PreviewOption.local
+            Case 0
                 SQL += " iif(dispenseDtl_combo = TRUE, '複', '單') as dispense_combo, "
-            Case PreviewOption.reprint
+            Case 1
                 Select Case (msLang)
                     Case ("tc")
                         SQL += " if(dispenseDtl_combo = 1, '複', '單') as dispense_combo, "
@@ -80,7 +80,7 @@ Partial Public Class clsSQL
         SQL += "dispenseDtl_dispense_qty, "
         SQL += "dispenseDtl_barcode, "
         SQL += "dispenseDtl_unit_" & msLang & " AS dispenseDtl_unit "
-        If type = PreviewOption.reprint Then
+        If type = 1 Then
             SQL += " , dispenseDtl_batch_no "
             SQL += " , dispenseDtl_expiry_dt "
             SQL += " , dispenseDtl_remark "

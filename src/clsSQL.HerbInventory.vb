@@ -46,8 +46,8 @@ Partial Public Class clsSQL
         Dim herbalstart As Date = Now.AddMonths(-iHerbalMonth)
         Dim herbalend As Date = Now.AddMonths(-1)
 
-        Dim psGranuleDateCondition As String = " AND DATE_FORMAT(reg_start_time, '%Y%m') BETWEEN '" & granulestart.ToString("yyyyMM") & "' AND '" & granuleend.ToString("yyyyMM") & "' "
-        Dim psHerbalDateCondition As String = " AND DATE_FORMAT(reg_start_time, '%Y%m') BETWEEN '" & herbalstart.ToString("yyyyMM") & "' AND '" & herbalend.ToString("yyyyMM") & "' "
+        Dim sGranuleDateCondition As String = " AND DATE_FORMAT(reg_start_time, '%Y%m') BETWEEN '" & granulestart.ToString("yyyyMM") & "' AND '" & granuleend.ToString("yyyyMM") & "' "
+        Dim sHerbalDateCondition As String = " AND DATE_FORMAT(reg_start_time, '%Y%m') BETWEEN '" & herbalstart.ToString("yyyyMM") & "' AND '" & herbalend.ToString("yyyyMM") & "' "
 
         SQL = "SELECT "
         SQL += "h.herb_id, "
@@ -63,7 +63,7 @@ Partial Public Class clsSQL
         SQL += " from registration r, prescription p , prescription_detail ppd, herb h  "
         SQL += " WHERE ppd.herb_id = h.herb_id AND p.pres_id = ppd.pres_id AND p.reg_id = r.reg_id AND herb_type = 1 "
 
-        SQL += psGranuleDateCondition
+        SQL += sGranuleDateCondition
 
         SQL += " GROUP BY ppd.herb_id, presDtl_unit) pd "
         SQL += " ON h.herb_id = pd.herb_id  "
@@ -86,7 +86,7 @@ Partial Public Class clsSQL
         SQL += " from registration r, prescription p , prescription_detail ppd, herb h  "
         SQL += " WHERE ppd.herb_id = h.herb_id AND p.pres_id = ppd.pres_id AND p.reg_id = r.reg_id AND herb_type = 0 "
 
-        SQL += psHerbalDateCondition
+        SQL += sHerbalDateCondition
 
         SQL += " GROUP BY ppd.herb_id, presDtl_unit) pd "
         SQL += " ON h.herb_id = pd.herb_id  "

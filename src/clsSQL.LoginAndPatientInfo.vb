@@ -4,10 +4,7 @@ Option Explicit On
 Partial Public Class clsSQL
 
 #Region "Variables"
-    Public Enum PreviewOption
-        local = 0
-        reprint = 1
-    End Enum
+
 #End Region
 
 #Region "Maintenance - Licence"

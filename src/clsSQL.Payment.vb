@@ -2,9 +2,8 @@ Partial Public Class clsSQL
 
     Private Function EscapeText(ByVal s As String) As String
         If s Is Nothing Then Return s
-        Dim r As String = s
-        If type = 1 Then r = r.Replace("\", "\\")
-        Return r.Replace("'", "''")
+        If type = 1 Then s = s.Replace("\", "\\")
+        Return s.Replace("'", "''")
     End Function
 
 #Region "Payment"

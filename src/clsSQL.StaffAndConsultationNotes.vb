@@ -75,8 +75,7 @@ Partial Public Class clsSQL
     End Function
 
     Public Function fetchRoom() As String
-        Dim strSQL As String = String.Format("Select * From room where location_id='{0}'", sLocationID)
-        Return strSQL
+        Return String.Format("Select * From room where location_id='{0}'", sLocationID)
     End Function
 
     Public Function updatePSW(ByVal pdr As DataRow, ByVal psStaff As String, ByVal psEncryptKey As String) As String

@@ -246,11 +246,10 @@ Partial Public Class clsSQL
 
     Private Function sqlText(ByVal psValue As String) As String
         If psValue Is Nothing Then Return ""
-        Dim sValue As String = psValue
         ' With type other than 0, backslashes are doubled before quotes, so a\b becomes a\\b and
         ' O'Neil becomes O''Neil. With type 0 only the quotes are doubled. Nothing comes back as
         ' an empty string.
-        If type <> 0 Then sValue = sValue.Replace("\", "\\")
-        Return sValue.Replace("'", "''")
+        If type <> 0 Then psValue = psValue.Replace("\", "\\")
+        Return psValue.Replace("'", "''")
     End Function
 End Class

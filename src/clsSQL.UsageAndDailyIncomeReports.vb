@@ -2,9 +2,8 @@ Partial Public Class clsSQL
 
     Private Function EscapeSqlText(ByVal psValue As String) As String
         If psValue Is Nothing Then Return psValue
-        Dim sValue As String = psValue
-        If type <> 0 Then sValue = sValue.Replace("\", "\\")
-        Return sValue.Replace("'", "''")
+        If type <> 0 Then psValue = psValue.Replace("\", "\\")
+        Return psValue.Replace("'", "''")
     End Function
 
     Public Function report_fetchPGInfo(ByVal psPatID As String, ByVal psRegId As String,

@@ -6,21 +6,21 @@ Partial Public Class clsSQL
     Dim sLocationID As String = ""
     Dim sDispLocationID As String = "1"
     Dim msLang As String = "tc"
-    Dim miGuard As String = CInt(False)
+    Dim mbSkipGroupNameEn As Boolean = False
 
 Public Sub New()
     ' 確認設定檔存在
     Dim ds As New DataSet()
     Dim dr() As DataRow
-    Dim file1 As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\.TCMA\Config"
+    Dim docConfigPath As String = Environment.GetFolderPath(Environment.SpecialFolder.MyDocuments) & "\.TCMA\Config"
 
-    Dim file2 As String = Replace(Reflection.Assembly.GetExecutingAssembly.Location, "Lib\", "")
+    Dim dllPath As String = Replace(Reflection.Assembly.GetExecutingAssembly.Location, "Lib\", "")
     Dim filePath As String = ""
 
-    If System.IO.File.Exists(file1) Then
-        filePath = file1
+    If System.IO.File.Exists(docConfigPath) Then
+        filePath = docConfigPath
     Else
-        filePath = file2.Substring(0, file2.LastIndexOf("\")) & "\Config"
+        filePath = dllPath.Substring(0, dllPath.LastIndexOf("\")) & "\Config"
     End If
 
 
@@ -128,7 +128,7 @@ Public Function InsertGroup(ByVal iMaxGrpID As String, ByVal iGroupName_tc As St
                             ByVal iGroupName_en As String, ByVal chkCMP As Boolean, ByVal sAcuth As String, _
                             ByVal sStaffName As String, ByVal bNoUse As Boolean) As String
     SQL = "INSERT INTO `staff_group` (`staffGrp_id`, `staffGrp_name_tc`, `staffGrp_name_sc`,"
-    If miGuard = 0 Then
+    If Not mbSkipGroupNameEn Then
         SQL += " `staffGrp_name_en`,"
     End If
 
@@ -136,7 +136,7 @@ Public Function InsertGroup(ByVal iMaxGrpID As String, ByVal iGroupName_tc As St
     SQL += " `staffGrp_cmp`, `staffGrp_auth`, `staffGrp_status`,"
     SQL += " `create_by`, `create_dt`, `update_by`, `update_dt`)"
     SQL += " VALUES ('" & SqlText(iMaxGrpID) & "', '" & SqlText(iGroupName_tc) & "', '" & SqlText(iGroupName_sc) & "', '"
-    If miGuard = 0 Then
+    If Not mbSkipGroupNameEn Then
         SQL += SqlText(iGroupName_en) & "', '"
     End If
     SQL += IIf(chkCMP, -1, 0) & "', '" & SqlText(sAcuth) & "', " & IIf(bNoUse, 0, 1) & ", "
@@ -152,7 +152,7 @@ Public Function UpdateGroup(ByVal iGrpID As String, ByVal iGroupName_tc As Strin
     SQL = "UPDATE `staff_group` SET "
     SQL += " `staffGrp_name_tc` = '" & SqlText(iGroupName_tc) & "', `staffGrp_name_sc` = '" & SqlText(iGroupName_sc) & "',"
 
-    If miGuard = 0 Then
+    If Not mbSkipGroupNameEn Then
         SQL += " `staffGrp_name_en` = '" & SqlText(iGroupName_en) & "',"
     End If
 
@@ -299,7 +299,7 @@ Public Function insertStaffGroup(ByVal psStaffGrpID As String, _
     SQL = "INSERT INTO staff_group ("
 
     SQL += "staffGrp_id, staffGrp_name_tc, staffGrp_name_sc, "
-    If miGuard = 0 Then
+    If Not mbSkipGroupNameEn Then
         SQL += "staffGrp_name_en, "
     End If
     SQL += "staffGrp_cmp, staffGrp_status, "
@@ -308,7 +308,7 @@ Public Function insertStaffGroup(ByVal psStaffGrpID As String, _
     SQL += "'" & SqlText(psStaffGrpID) & "', "
     SQL += "'" & SqlText(psStaffGrp_tc) & "', "
     SQL += "'" & SqlText(psStaffGrp_sc) & "', "
-    If miGuard = 0 Then
+    If Not mbSkipGroupNameEn Then
         SQL += "'" & SqlText(psStaffGrp_en) & "', "
     End If
     SQL += pbStaffGrpCMP & ", "
@@ -334,7 +334,7 @@ Public Function updateStaffGroup(ByVal psStaffGrpID As String, _
     SQL = "UPDATE staff_group SET "
     SQL += "staffGrp_name_tc = '" & SqlText(psStaffGrp_tc) & "', "
     SQL += "staffGrp_name_sc = '" & SqlText(psStaffGrp_sc) & "', "
-    If miGuard = 0 Then
+    If Not mbSkipGroupNameEn Then
         SQL += "staffGrp_name_en = '" & SqlText(psStaffGrp_en) & "', "
     End If
     SQL += "staffGrp_cmp = " & IIf(pbStaffGrpCMP = False, 0, 1) & ", "

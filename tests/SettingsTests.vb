@@ -46,7 +46,7 @@ Public Class SettingsTests
     End Sub
 
     <Fact>
-    Public Sub TypePicksPreviewOption()
+    Public Sub TypePicksDispenseDetailDialect()
         Dim sAccess As String = NewSQL(0).dispense_readDispDetail("D-01", "2", "lt")
         Assert.Contains("iif(dispenseDtl_combo = TRUE, '複', '單') as dispense_combo", sAccess)
         Assert.DoesNotContain("dispenseDtl_batch_no", sAccess)
