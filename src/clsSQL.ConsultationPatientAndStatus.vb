@@ -105,14 +105,14 @@ Partial Public Class clsSQL
             SQL &= "pg_end_dt = NOW(), "
             SQL &= "update_by = '" & SqlText(sStaffName) & "', "
             SQL &= "update_dt = NOW() "
-            SQL &= String.Concat("WHERE pg_id = " & sPregnantID)
+            SQL &= "WHERE pg_id = " & sPregnantID
 
         ElseIf sEndPeriod = "PERIOD" Then
             SQL = "UPDATE pregnant SET "
             SQL &= "pg_period = " & sPatPeriod & ", "
             SQL &= "update_by = '" & SqlText(sStaffName) & "', "
             SQL &= "update_dt = NOW() "
-            SQL &= String.Concat("WHERE pg_id = " & sPregnantID)
+            SQL &= "WHERE pg_id = " & sPregnantID
         End If
 
 

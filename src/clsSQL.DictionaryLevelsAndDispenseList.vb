@@ -146,7 +146,7 @@ Partial Public Class clsSQL
     End Function
 
     Public Function getDictLevel(ByVal psDict_2_no As String) As String
-        SQL = "SELECT " & IIf(Me.[type] = 0, "IIF", "IF") & "(COUNT(*) IS NULL,0,COUNT(*)) AS count_no "
+        SQL = "SELECT " & IIf(type = 0, "IIF", "IF") & "(COUNT(*) IS NULL,0,COUNT(*)) AS count_no "
         SQL += "FROM ((dictionary_tab AS d2 LEFT JOIN dictionary_catagory_1 AS d3 ON d2.dictTab_id = d3.dictTab_id) "
         SQL += "LEFT JOIN dictionary_catagory_2 AS d4 ON d3.dictCat1_id = d4.dictCat1_id) "
         SQL += "WHERE d2.dictTab_id = " & psDict_2_no & " AND d4.dictCat1_id IS NOT NULL"
@@ -215,7 +215,7 @@ Partial Public Class clsSQL
 
 #Region "Dispense"
     Public Function fetchDispList(ByVal pbShowComplete As Boolean, ByVal pdtSelectedDate As Date, Optional ByVal psEncryptKey As String = "", Optional ByVal piPayDisp As Integer = 0) As String
-        Select Case [type]
+        Select Case type
             Case 0
                 SQL = "SELECT rs.regStatus_name, r.reg_id, p.pat_id, d.pres_id, p.pat_chi_name, p.pat_eng_name, c.consult_cmp_name, c.consult_id, d.dispense_id, d.dispense_no FROM "
                 SQL += "(((((dispense d LEFT JOIN registration as r ON d.reg_id = r.reg_id) "
@@ -326,7 +326,7 @@ Partial Public Class clsSQL
     End Function
 
     Public Function dispense_readPatInfo(ByVal psPatID As String, Optional ByVal psEncryptKey As String = "") As String
-        If [type] = 0 Then
+        If type = 0 Then
             SQL = "SELECT * FROM patient WHERE pat_id = '" & psPatID & "'"
         Else
             SQL = "SELECT pat_id, "

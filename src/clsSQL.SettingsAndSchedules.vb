@@ -214,7 +214,7 @@ Partial Public Class clsSQL
     End Function
     Public Function fetchCMPList() As String
         SQL = "SELECT "
-        Select Case [type]
+        Select Case type
             Case 0
                 SQL += "* "
             Case 1
